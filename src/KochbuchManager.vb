@@ -612,7 +612,7 @@ Public Class KochbuchManager
     ''' False.
     ''' </summary>
     Public Shared Function CheckCommandlineRemote(ByVal kochbuchDateiPfad As String) As Boolean
-        Dim port = ListenForImport.GetPort(kochbuchDateiPfad)
+        Dim port = ListenForImport.GetPort(ListenForImport.getDefaultPortFile(kochbuchDateiPfad))
         If port > -1 Then
             'server is running
             Try
@@ -721,7 +721,7 @@ Public Class KochbuchManager
                         Dim importer As New Import(Me, kochbuchBilderPfad, mMainView)
                         Dim importerteRezepte As New ImportRKMM(programmSprache, rKMMKategorienImportieren, ersetzeSonderzeichen)
 
-                        Dim result = importer.Import(importerteRezepte.ImportRK_MMRezepte(clipboardText), "")
+                        Dim result = importer.ba(importerteRezepte.ImportRK_MMRezepte(clipboardText), "")
                         If result Is Nothing Then Return Nothing
 
                         If mMainView IsNot Nothing Then mMainView.SelectRecipes(result.ImportRezeptKeys, 0, True)

@@ -16,7 +16,7 @@ Public Class KochbuchServer
     ''' <summary>
     ''' Der Http-Client für den Zugriff auf die Server zum Versionsabgleich und zum Bilderdownload/upload
     ''' </summary>
-    Private ReadOnly sServer As New ServerAPI(SYNC_SERVER, SYNC_SERVER_UI, SYNC_SERVER_COOKIE_PREFIX)
+    Private ReadOnly sServer As New ServerAPI(If(Environment.GetEnvironmentVariable("KOCHBUCH_SYNC_SERVER"), SYNC_SERVER), If(Environment.GetEnvironmentVariable("KOCHBUCH_SYNC_SERVER_UI"), SYNC_SERVER_UI), SYNC_SERVER_COOKIE_PREFIX)
     ''' <summary>
     ''' Der Pfad zur Kochbuchdatei
     ''' </summary>

@@ -130,7 +130,7 @@ Friend Class MergeJob
                             Trace.TraceInformation("Trying to merge")
 
                             Dim mRezept As Rezept = kdata.ConvertServerRezeptToLocal(rNeu)
-                            Dim mr As Rezept = MergeRezept.Merge(kdata.ConvertServerRezeptToLocal(r), rLocaL, mRezept, False)
+                            Dim mr As Rezept = MergeRezept.MergeRezept(kdata.ConvertServerRezeptToLocal(r), rLocaL, mRezept, False)
                             ' Marked Modified only when the merge result differs from the server
                             ' version, so an unchanged result is not pushed again.
                             mr.Modified = Not mr.IsContentEqual(mRezept)

@@ -4,7 +4,7 @@ Public Class MergeRezept
     ''' Text fields are merged without a Try, so their exceptions reach the caller. Only rating and
     ''' difficulty fall back to local values.
     ''' </summary>
-    Public Shared Function bb(rezeptOriginal As Rezept, rezeptLokal As Rezept, rezeptServer As Rezept, Optional conflictAsText As Boolean = False) As Rezept
+    Public Shared Function MergeRezept(rezeptOriginal As Rezept, rezeptLokal As Rezept, rezeptServer As Rezept, Optional conflictAsText As Boolean = False) As Rezept
         Dim rezeptResult As New Rezept
 
         ' Uid comes from the original and Key from the local copy.
