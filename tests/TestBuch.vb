@@ -76,6 +76,10 @@ Public Class TestBuch
     Public Manager As KochbuchManager
 
     Shared Sub New()
+        SprachdateiLaden()
+    End Sub
+
+    Public Shared Sub SprachdateiLaden()
         KochbuchManager.Übersetzen = New Translation(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Deutsch.lng"))
     End Sub
 
@@ -126,11 +130,11 @@ Public Class TestBuch
     ''' Runs start and waits until the handler that anmelden attached calls its argument.
     ''' </summary>
     Public Shared Sub WarteAuf(anmelden As Action(Of Action), start As Action, Optional sekunden As Integer = 20)
-        Using fertig As New ManualResetEvent(False)
-            anmelden(Sub() fertig.Set())
-            start()
-            Assert.True(fertig.WaitOne(sekunden * 1000), "timed out")
-        End Using
+        ' Not disposed: the handler stays attached and may be called again later.
+        Dim fertig As New ManualResetEvent(False)
+        anmelden(Sub() fertig.Set())
+        start()
+        Assert.True(fertig.WaitOne(sekunden * 1000), "timed out")
     End Sub
 
     Public Shared Sub WarteBis(bedingung As Func(Of Boolean), Optional sekunden As Integer = 20)
