@@ -1,3 +1,4 @@
+Imports System.Collections.Concurrent
 Imports System.ComponentModel
 Imports System.Threading
 Imports ValdaVio.KochbuchLib
@@ -47,20 +48,25 @@ Public Class TestView
     Public Sub DoEvents() Implements IView.DoEvents
     End Sub
 
+    ''' <summary>The test's thread, which stands for the program's window thread.</summary>
+    Public ReadOnly Kontext As UiKontext = UiKontext.FürDiesenThread()
+
     Public ReadOnly Property InvokeRequired As Boolean Implements ISynchronizeInvoke.InvokeRequired
         Get
-            Return False
+            Return Thread.CurrentThread IsNot Kontext.Thread
         End Get
     End Property
     Public Function BeginInvoke(method As [Delegate], args() As Object) As IAsyncResult Implements ISynchronizeInvoke.BeginInvoke
-        method.DynamicInvoke(args)
+        Kontext.Post(Sub(state) method.DynamicInvoke(args), Nothing)
         Return Nothing
     End Function
     Public Function EndInvoke(result As IAsyncResult) As Object Implements ISynchronizeInvoke.EndInvoke
         Return Nothing
     End Function
     Public Function Invoke(method As [Delegate], args() As Object) As Object Implements ISynchronizeInvoke.Invoke
-        Return method.DynamicInvoke(args)
+        Dim result As Object = Nothing
+        Kontext.Send(Sub(state) result = method.DynamicInvoke(args), Nothing)
+        Return result
     End Function
 End Class
 
@@ -130,19 +136,17 @@ Public Class TestBuch
     ''' Runs start and waits until the handler that anmelden attached calls its argument.
     ''' </summary>
     Public Shared Sub WarteAuf(anmelden As Action(Of Action), start As Action, Optional sekunden As Integer = 20)
-        ' Not disposed: the handler stays attached and may be called again later.
-        Dim fertig As New ManualResetEvent(False)
-        anmelden(Sub() fertig.Set())
+        Dim fertig = False
+        anmelden(Sub() fertig = True)
         start()
-        Assert.True(fertig.WaitOne(sekunden * 1000), "timed out")
+        WarteBis(Function() fertig, sekunden)
     End Sub
 
+    ''' <summary>
+    ''' Waits on the window thread, running what is posted to it meanwhile.
+    ''' </summary>
     Public Shared Sub WarteBis(bedingung As Func(Of Boolean), Optional sekunden As Integer = 20)
-        Dim ende = Date.Now.AddSeconds(sekunden)
-        While Not bedingung()
-            Assert.True(Date.Now < ende, "timed out")
-            Thread.Sleep(20)
-        End While
+        Assert.True(UiKontext.FürDiesenThread().Pumpen(bedingung, sekunden), "timed out")
     End Sub
 
     Public Function NeuesRezept(name As String, Optional kategorie As String = Nothing) As Rezept
@@ -165,4 +169,58 @@ Public Class TestBuch
     Public Sub Dispose() Implements IDisposable.Dispose
         Manager.Dispose()
     End Sub
+End Class
+
+''' <summary>
+''' Runs what background workers, timers and the view post on the test's thread while the test
+''' waits, as a window thread runs its messages.
+''' </summary>
+Public Class UiKontext
+    Inherits SynchronizationContext
+
+    Private ReadOnly warteschlange As New BlockingCollection(Of Action)
+    Public ReadOnly Thread As Thread = Thread.CurrentThread
+
+    Public Shared Function FürDiesenThread() As UiKontext
+        Dim kontext = TryCast(SynchronizationContext.Current, UiKontext)
+        If kontext Is Nothing OrElse kontext.Thread IsNot Thread.CurrentThread Then
+            kontext = New UiKontext()
+            SetSynchronizationContext(kontext)
+        End If
+        Return kontext
+    End Function
+
+    Public Overrides Sub Post(d As SendOrPostCallback, state As Object)
+        warteschlange.Add(Sub() d(state))
+    End Sub
+
+    Public Overrides Sub Send(d As SendOrPostCallback, state As Object)
+        If Thread.CurrentThread Is Me.Thread Then
+            d(state)
+        Else
+            Dim fertig As New ManualResetEvent(False)
+            Post(Sub(s)
+                     Try
+                         d(s)
+                     Finally
+                         fertig.Set()
+                     End Try
+                 End Sub, state)
+            fertig.WaitOne()
+        End If
+    End Sub
+
+    Public Overrides Function CreateCopy() As SynchronizationContext
+        Return Me
+    End Function
+
+    Public Function Pumpen(bedingung As Func(Of Boolean), sekunden As Integer) As Boolean
+        Dim ende = Date.Now.AddSeconds(sekunden)
+        While Not bedingung()
+            If Date.Now > ende Then Return False
+            Dim aktion As Action = Nothing
+            If warteschlange.TryTake(aktion, 20) Then aktion()
+        End While
+        Return True
+    End Function
 End Class
