@@ -100,7 +100,7 @@ Public Class KochbuchFileWatcher
                 Catch
                     kKochbuchDateiStream.Dispose()
                     kKochbuchDateiStream = Nothing
-                    MenüDateiStream.Dispose()
+                    If MenüDateiStream IsNot Nothing Then MenüDateiStream.Dispose()
                     MenüDateiStream = Nothing
                 End Try
             End If

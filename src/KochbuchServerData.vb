@@ -155,6 +155,8 @@ Public Class KochbuchServerData
                 End Select
             End If
         Loop Until (XMLReader.NodeType = XmlNodeType.EndElement And XMLReader.Name = "kochbuch")
+        ' Closing the server's stream gives the connection back, or later requests wait for one.
+        XMLReader.Close()
     End Sub
 
 

@@ -301,7 +301,10 @@ Public Class ServerAPI
     End Function
 
     Public Shared Function ToDictionary(stream As Stream, encoding As Encoding) As Dictionary(Of String, Object)
-        Return ToDictionary(New StreamReader(stream, encoding).ReadToEnd)
+        ' Closing the stream gives the connection back, or later requests wait for one.
+        Using reader As New StreamReader(stream, encoding)
+            Return ToDictionary(reader.ReadToEnd)
+        End Using
     End Function
 
 End Class

@@ -110,6 +110,16 @@ Public Class BuchTests
     End Sub
 
     <Fact>
+    Public Sub SchreibgeschütztOhneMenüdateiMeldetDenFehler()
+        Using buch = New TestBuch()
+            File.WriteAllText(buch.Datei, "")
+            Assert.Throws(Of OpenFileException)(Sub() buch.Manager.LoadFiles(True))
+            Assert.True(buch.Manager.FilesReadOnly)
+            Assert.Null(buch.Data)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub RezepteKisteFolgtDemBuch()
         Using buch = New TestBuch().Öffnen()
             Dim a = buch.NeuesRezept("A").Key, b = buch.NeuesRezept("B").Key, c = buch.NeuesRezept("C").Key
