@@ -4,6 +4,9 @@ Imports System.Threading
 Imports ValdaVio.KochbuchLib
 Imports ValdaVio.TranslationLib
 
+' The books of all tests share the library's one background save, as the books of one program do.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' The view the program hands in: takes every offered recipe, answers conflicts as set, runs
 ''' invokes directly.
@@ -166,7 +169,11 @@ Public Class TestBuch
         Manager.Save(False)
     End Sub
 
+    ''' <summary>
+    ''' Closes the book once the window thread has run what is pending, as when the program closes.
+    ''' </summary>
     Public Sub Dispose() Implements IDisposable.Dispose
+        View.Kontext.Leeren()
         Manager.Dispose()
     End Sub
 End Class
@@ -213,6 +220,15 @@ Public Class UiKontext
     Public Overrides Function CreateCopy() As SynchronizationContext
         Return Me
     End Function
+
+    ''' <summary>Runs what is posted until nothing more comes for a moment.</summary>
+    Public Sub Leeren()
+        Dim ende = Date.Now.AddSeconds(3)
+        Dim aktion As Action = Nothing
+        While Date.Now < ende AndAlso warteschlange.TryTake(aktion, 300)
+            aktion()
+        End While
+    End Sub
 
     Public Function Pumpen(bedingung As Func(Of Boolean), sekunden As Integer) As Boolean
         Dim ende = Date.Now.AddSeconds(sekunden)
