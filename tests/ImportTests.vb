@@ -24,7 +24,7 @@ Public Class ImportTests
         Return rezept.Kategorien.Select(Function(k) buch.Data.FindCategoryByKey(k).Name).OrderBy(Function(n) n).ToArray()
     End Function
 
-    Private Const Rbk As String = "[RECIPE_TITLE]_Apfelkuchen
+    Friend Const Rbk As String = "[RECIPE_TITLE]_Apfelkuchen
 [RECIPE_CATEGORY]
 Kuchen
 [RECIPE_AUTHOR]
@@ -37,7 +37,7 @@ Oma
 Backen.
 [END INSTRUCTIONS]_"
 
-    Private Const Rip As String = "Gulasch
+    Friend Const Rip As String = "Gulasch
 x
 Hauptgerichte
 Scharf
@@ -47,7 +47,7 @@ Scharf
 {**********}
 Schmoren."
 
-    Private Const RecipeML As String = "<?xml version=""1.0""?>
+    Friend Const RecipeML As String = "<?xml version=""1.0""?>
 <recipeml version=""0.5"">
 <recipe>
 <head><title>Pfannkuchen</title><categories><cat>Frühstück</cat></categories><yield>4</yield><preptime type=""preparation"">10 min</preptime></head>
@@ -56,7 +56,7 @@ Schmoren."
 </recipe>
 </recipeml>"
 
-    Private Const Vineta As String = "<?xml version=""1.0"" encoding=""UTF-8""?>
+    Friend Const Vineta As String = "<?xml version=""1.0"" encoding=""UTF-8""?>
 <!DOCTYPE Rezepte SYSTEM ""vineta.dtd"">
 <Rezepte>
 <Rezept Wertung=""7"" alkoholhaltig=""ja"">

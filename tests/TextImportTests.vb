@@ -4,7 +4,7 @@ Imports ValdaVio.KochbuchLib
 ''' Meal-Master, RezKonv and MasterCook text recipes, from files and from the clipboard.
 ''' </summary>
 Public Class TextImportTests
-    Private Const MealMaster As String = "Some text before the recipes.
+    Friend Const MealMaster As String = "Some text before the recipes.
 
 MMMMM----- Recipe via Meal-Master (tm) v8.05
 
@@ -40,7 +40,7 @@ MMMMM
 -----
 "
 
-    Private Const RezKonv As String = "=====REZKONV-Rezept - RezkonvSuite v1.4
+    Friend Const RezKonv As String = "=====REZKONV-Rezept - RezkonvSuite v1.4
 
 Titel: Kartoffelsuppe
 Kategorien: Suppen, Eintöpfe
@@ -61,7 +61,7 @@ In der Brühe weich kochen.
 
 ====="
 
-    Private Const MasterCook As String = "                     *  Exported from  MasterCook  *
+    Friend Const MasterCook As String = "                     *  Exported from  MasterCook  *
 
                                  Apple Crumble
 
