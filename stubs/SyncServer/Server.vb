@@ -97,7 +97,7 @@ Public Class Server
         Dim teile = request.Url.AbsolutePath.Trim("/"c).Split("/"c).Select(Function(t) Uri.UnescapeDataString(t)).ToArray()
         Dim pfad = String.Join("/", teile)
         Dim body = Lesen(request)
-        Dim felder = Formular(request, body, False)
+        Dim felder = Formular(request, body)
 
         ' without a session
         Select Case pfad
@@ -177,7 +177,7 @@ Public Class Server
             Dim benutzt = k.Rezepte.Values.Any(Function(e) Not e.Gelöscht AndAlso e.Aktuell.Attribute("bilder").Value.Split("/"c).Contains(name))
             Json(context, New Dictionary(Of String, Object) From {{"exists", benutzt}, {"hash", If(bild Is Nothing, "", bild.Hash)}, {"size", If(bild Is Nothing, 0L, bild.Pixel)}})
         ElseIf pfad = "pictures/upload.json" Then
-            Dim datei = Encoding.GetEncoding(28591).GetBytes(Formular(request, body, True)("file"))
+            Dim datei = felder.Dateien("file")
             Dim pixel As Long
             Using b = Image.FromStream(New MemoryStream(datei))
                 pixel = CLng(b.Width) * b.Height
@@ -303,10 +303,10 @@ Public Class Server
     End Function
 
     ''' <summary>
-    ''' The fields of a urlencoded or multipart form. A file field gives its file name, or with
-    ''' dateiInhalt its content, one character a byte.
+    ''' The fields of a urlencoded or multipart form. A file field gives its file name, and its
+    ''' content goes into Dateien.
     ''' </summary>
-    Private Shared Function Formular(request As HttpListenerRequest, body As Byte(), dateiInhalt As Boolean) As Felder
+    Private Shared Function Formular(request As HttpListenerRequest, body As Byte()) As Felder
         Dim felder As New Felder()
         If request.ContentType Is Nothing Then Return felder
         If Not request.ContentType.StartsWith("multipart/form-data") Then
@@ -328,10 +328,9 @@ Public Class Server
             Dim ende = Suchen(body, trenner, kopfEnde + 4)
             Dim name = RegularExpressions.Regex.Match(kopf, "name=""([^""]*)""").Groups(1).Value
             Dim dateiname = RegularExpressions.Regex.Match(kopf, "filename=""([^""]*)""")
-            If dateiname.Success AndAlso Not dateiInhalt Then
+            If dateiname.Success Then
                 felder(name) = dateiname.Groups(1).Value
-            ElseIf dateiname.Success Then
-                felder(name) = Encoding.GetEncoding(28591).GetString(body, kopfEnde + 4, ende - kopfEnde - 4)
+                felder.Dateien(name) = body.Skip(kopfEnde + 4).Take(ende - kopfEnde - 4).ToArray()
             Else
                 felder(name) = Encoding.UTF8.GetString(body, kopfEnde + 4, ende - kopfEnde - 4)
             End If
@@ -377,6 +376,9 @@ End Class
 ''' <summary>Form fields; a field that the form lacks reads as Nothing.</summary>
 Public Class Felder
     Inherits Dictionary(Of String, String)
+
+    ''' <summary>The content of the file fields.</summary>
+    Public ReadOnly Dateien As New Dictionary(Of String, Byte())
 
     Default Public Shadows Property Item(name As String) As String
         Get
