@@ -89,12 +89,12 @@ Public Class ImportFile
                                 Case ".rez", ".reze"
                                     Dim ParentDir = GetZipDirectoryName(zipBaumEintrag.Name)
                                     ExtractfromZip(zipBaum.GetInputStream(zipBaumEintrag), zipBaumEintrag.Name, TempOrdner)
-                                    Dim menuPathFromRezept = ParentDir & IO.Path.GetFileNameWithoutExtension(zipBaumEintrag.Name) & ".mnu"
+                                    Dim menuPathFromRezept = (ParentDir & "/" & IO.Path.GetFileNameWithoutExtension(zipBaumEintrag.Name) & ".mnu").TrimStart("/"c)
                                     ' Menu Datei aus Relative selben Ordner Extrahieren
                                     Dim menuEntry = zipBaum.GetEntry(menuPathFromRezept)
                                     If menuEntry Is Nothing Then
                                         ' Menu Datei aus Standard Ordner Extrahieren
-                                        menuEntry = zipBaum.GetEntry(ParentDir & "/Menü.mnu")
+                                        menuEntry = zipBaum.GetEntry((ParentDir & "/Menü.mnu").TrimStart("/"c))
                                     End If
                                     If menuEntry IsNot Nothing Then
                                         ExtractfromZip(zipBaum.GetInputStream(menuEntry), menuEntry.Name, TempOrdner)

@@ -58,7 +58,8 @@ Public Class ImportReze
             For Each punkt In kopie.Menüpunkte
                 For Each menüRezept In punkt.Rezepte
                     Dim neuerKey As Integer
-                    If rezepteKeys.TryGetValue(menüRezept.Key, neuerKey) Then menüRezept.Key = neuerKey
+                    ' An entry whose recipe is not in this file is marked deleted, as Men_.vb marks one.
+                    If rezepteKeys.TryGetValue(menüRezept.Key, neuerKey) Then menüRezept.Key = neuerKey Else menüRezept.SetzeRezept(Nothing)
                 Next
             Next
             cookbook.Menüs.Add(kopie)

@@ -228,4 +228,44 @@ Schmoren."
             PrüfeRezeImport(ziel)
         End Using
     End Sub
+
+    <Theory>
+    <InlineData("Ordner/X.reze", "Ordner/X.mnu")>
+    <InlineData("X.reze", "Menü.mnu")>
+    Public Sub MenüsNebenDerRezeDateiInEinerZip(rezeEintrag As String, menüEintrag As String)
+        Using quelle = Quellbuch(), ziel = New TestBuch().Öffnen()
+            Dim datei = Path.Combine(quelle.Ordner, "Export", "X.reze")
+            Directory.CreateDirectory(Path.GetDirectoryName(datei))
+            Call New ExportReze(quelle.Data, Nothing, quelle.BilderOrdner, quelle.ThumbOrdner).az(datei, True, False, Drawing.Size.Empty, -1, False)
+            Dim zip = Path.Combine(quelle.Ordner, "X.zip")
+            Using z = ICSharpCode.SharpZipLib.Zip.ZipFile.Create(zip)
+                z.BeginUpdate()
+                z.Add(datei, rezeEintrag)
+                z.Add(Path.ChangeExtension(datei, ".mnu"), menüEintrag)
+                z.CommitUpdate()
+            End Using
+
+            Assert.Equal(1, Importiere(ziel, False, False, zip).MenüsCount)
+            Assert.Equal(Rezept(ziel, "Suppe").Key, ziel.Data.Menüs.Single().FindMenüPunktByName("Vorspeise").Rezepte.Single().Key)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub MenüeintragOhneRezeptInDerRezeDateiWirdGelöscht()
+        Using quelle = New TestBuch().Öffnen(), ziel = New TestBuch().Öffnen()
+            Dim a = quelle.NeuesRezept("A"), b = quelle.NeuesRezept("B"), c = quelle.NeuesRezept("C")
+            Dim menü As New Menü("Woche", "")
+            menü.AddRezeptToMenüPunkt(New MenüRezept(a.Name, a.Key), "Montag")
+            menü.AddRezeptToMenüPunkt(New MenüRezept(b.Name, b.Key), "Montag")
+            quelle.Data.Menüs.Add(menü)
+            Dim datei = Path.Combine(quelle.Ordner, "Export", "AC.reze")
+            Directory.CreateDirectory(Path.GetDirectoryName(datei))
+            Call New ExportReze(quelle.Data, {a, c}, quelle.BilderOrdner, quelle.ThumbOrdner).az(datei, True, False, Drawing.Size.Empty, -1, False)
+
+            Importiere(ziel, False, False, datei)
+            Dim einträge = ziel.Data.Menüs.Single().FindMenüPunktByName("Montag").Rezepte
+            Assert.Equal({Rezept(ziel, "A").Key, -1}, einträge.Select(Function(r) r.Key))
+            Assert.Equal({"A", "B"}, einträge.Select(Function(r) r.Name))
+        End Using
+    End Sub
 End Class
