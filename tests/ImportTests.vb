@@ -62,7 +62,7 @@ Schmoren."
 <Rezept Wertung=""7"" alkoholhaltig=""ja"">
   <Name>K&auml;sesp&auml;tzle</Name>
   <Rubrik>Hauptgerichte</Rubrik>
-  <Geschmack>würzig</Geschmack>
+  <Geschmack>würzig wie Sm&oslash;rrebr&oslash;d</Geschmack>
   <Zutaten>
     <Zutat>500 g Mehl</Zutat>
     <Zutat>1/2 l Wasser</Zutat>
@@ -110,7 +110,7 @@ Schmoren."
             Dim spätzle = Rezept(buch, "Käsespätzle")
             Assert.Equal("500 g Mehl" & vbCrLf & "1/2 l Wasser", spätzle.Zutaten)
             Assert.Equal("Teig schlagen." & vbCrLf & "Schaben.", spätzle.Zubereitung)
-            Assert.Equal("alkoholhaltig; würzig", spätzle.Anmerkung)
+            Assert.Equal("alkoholhaltig; würzig wie Smørrebrød", spätzle.Anmerkung)
             Assert.Equal(5, spätzle.Bewertung)
             Assert.Equal({"Importiert"}, Kategorien(buch, spätzle))
         End Using
