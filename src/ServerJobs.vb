@@ -402,7 +402,7 @@ Class DownloadPictureJob
         End If
 
         Directory.CreateDirectory(Path.GetDirectoryName(target))
-        Using out = New FileStream(target, FileMode.OpenOrCreate, FileAccess.Write)
+        Using out = New FileStream(target, FileMode.Create, FileAccess.Write)
             Using [in].imageStream
                 HttpHelper.CopyStream([in].imageStream, out)
             End Using

@@ -201,6 +201,13 @@ Public Class SyncTests
                                                                                    End Sub, Sub() Aktualisieren(b))
             Assert.Equal("suppe.jpg", heruntergeladen)
             Assert.Equal(File.ReadAllBytes(a.BilderOrdner & "suppe.jpg"), File.ReadAllBytes(b.BilderOrdner & "suppe.jpg"))
+
+            ' once a knows its own upload, a smaller picture replaces it and reaches b whole
+            Aktualisieren(a)
+            BilderTests.Bild(a.BilderOrdner & "suppe.jpg", 6, 4)
+            TestBuch.WarteAuf(Sub(fertig) AddHandler a.Manager.Server.UploadedPicture, Sub() fertig(), Sub() a.Manager.Server.SynchronizeNow())
+            TestBuch.WarteAuf(Sub(fertig) AddHandler b.Manager.NewPictureAvailable, Sub(bild, ok) If ok Then fertig(), Sub() Aktualisieren(b))
+            Assert.Equal(File.ReadAllBytes(a.BilderOrdner & "suppe.jpg"), File.ReadAllBytes(b.BilderOrdner & "suppe.jpg"))
         End Using
     End Sub
 
