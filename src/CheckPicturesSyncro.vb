@@ -210,7 +210,8 @@ Public Class CheckPicturesSyncro
                     If bildHash.NeedUpload = BildServerState.Needed AndAlso (bildDB.Hash <> bildHash.Hash OrElse bildDB.NeedUpload = BildServerState.Failed) Then
                         bildDB.Hash = bildHash.Hash
                         bildDB.NeedUpload = BildServerState.Needed
-                    ElseIf bildDB.NeedDownload = BildServerState.Needed Then
+                    ElseIf bildDB.NeedDownload = BildServerState.Needed OrElse bildHash.NeedDownload = BildServerState.Needed Then
+                        ' Also taken when the scan found the file missing and asks for a download.
                         bildDB.NeedDownload = bildHash.NeedDownload
                         bildDB.Hash = bildHash.Hash
                     ElseIf bildDB.LastChanged = bildHash.LastChanged Then
@@ -219,7 +220,7 @@ Public Class CheckPicturesSyncro
                     End If
 
                     bildDB.LastChanged = bildHash.LastChanged
-                    db.UpdateBild(bildHash)
+                    db.UpdateBild(bildDB)
                 Else
                     ' A picture without a database row is inserted with the state found by the
                     ' scan.

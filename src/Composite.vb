@@ -50,9 +50,10 @@ Public MustInherit Class Composite
         Try
             kData.BeginChanges()
             While undoCommands.Count > 0
-                Dim command = undoCommands.Pop
+                ' Peek, so a child that refuses its undo stays on the stack.
+                Dim command = undoCommands.Peek
                 command.undo()
-                redoCommands.Push(command)
+                redoCommands.Push(undoCommands.Pop)
             End While
         Catch ex As NotUndoableException
             ' A refused child undo makes the children already undone be redone, then the exception
@@ -68,9 +69,9 @@ Public MustInherit Class Composite
         Try
             kData.BeginChanges()
             While redoCommands.Count > 0
-                Dim command = redoCommands.Pop
+                Dim command = redoCommands.Peek
                 command.redo()
-                undoCommands.Push(command)
+                undoCommands.Push(redoCommands.Pop)
             End While
         Catch ex As NotUndoableException
             ' A refused child redo makes the children already redone be undone, then the exception

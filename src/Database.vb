@@ -118,7 +118,7 @@ Public Class Database
     End Sub
 
     Public Sub ResolveConflict(uid As Long)
-        Dim sql As String = "DELETE FROM rezepte_cache WHERE NOT version IS NULL;" _
+        Dim sql As String = "DELETE FROM rezepte_cache WHERE uid = @uid AND version <> -1;" _
                           & "DELETE FROM conflicted_rezepte WHERE uid = @uid;"
         Dim cmd As SqliteCommand = db.CreateCommand()
         cmd.CommandText = sql
@@ -959,7 +959,7 @@ Public Class Database
             End If
             If (oldVersion < 3) Then
                 Dim cmd As SqliteCommand = db.CreateCommand()
-                cmd.CommandText = "CREATE TABLE kategorien_cache(name TEXT NOT NULL DEFAULT '', beschreibung TEXT NOT NULL DEFAULT '', _index INTEGER NOT NULL DEFAULT 0, uid INTEGER NOT NULL, version INTEGER NOT NULL, PRIMARY KEY (uid, version))"
+                cmd.CommandText = "CREATE TABLE kategorien_cache(name TEXT NOT NULL DEFAULT '', beschreibung TEXT NOT NULL DEFAULT '', uid INTEGER NOT NULL, version INTEGER NOT NULL, PRIMARY KEY (uid, version))"
                 cmd.ExecuteNonQuery()
             End If
             If (oldVersion < 4) Then

@@ -155,23 +155,26 @@ Public Class OeffneKochbuch
                                 End If
 
                                 'Rezepte holen
-                                Do
-                                    If Not XMLTextReader1.Read Then
-                                        Throw New Exception("Reading recipe file failed: reached end of file unexpectedly")
-                                    End If
-
-                                    If XMLTextReader1.NodeType = XmlNodeType.Element And XMLTextReader1.Name = "Rezept" Then
-                                        Dim neu As Rezept = RezeptÖffnen(Version, XMLTextReader1, kategorie.Key)
-                                        ' Recipes without a key get one from
-                                        ' AddNewRecipeKeepUid.
-                                        If neu.Key > 0 Then
-                                            kochbuch.AddRecipe(neu)
-                                        Else
-                                            kochbuch.AddNewRecipeKeepUid(neu)
+                                ' A self-closing category has no recipes and no end tag.
+                                If Not XMLTextReader1.IsEmptyElement Then
+                                    Do
+                                        If Not XMLTextReader1.Read Then
+                                            Throw New Exception("Reading recipe file failed: reached end of file unexpectedly")
                                         End If
-                                    End If
 
-                                Loop Until XMLTextReader1.NodeType = XmlNodeType.EndElement And XMLTextReader1.Name = "Kategorie"
+                                        If XMLTextReader1.NodeType = XmlNodeType.Element And XMLTextReader1.Name = "Rezept" Then
+                                            Dim neu As Rezept = RezeptÖffnen(Version, XMLTextReader1, kategorie.Key)
+                                            ' Recipes without a key get one from
+                                            ' AddNewRecipeKeepUid.
+                                            If neu.Key > 0 Then
+                                                kochbuch.AddRecipe(neu)
+                                            Else
+                                                kochbuch.AddNewRecipeKeepUid(neu)
+                                            End If
+                                        End If
+
+                                    Loop Until XMLTextReader1.NodeType = XmlNodeType.EndElement And XMLTextReader1.Name = "Kategorie"
+                                End If
                             End If
                         Loop Until XMLTextReader1.NodeType = XmlNodeType.EndElement And XMLTextReader1.Name = "Kategorien"
                     ' Recipes stored outside any category element.

@@ -45,7 +45,8 @@ Public Class ExportHtml
 
 		' Inhaltsverzeichnis einfügen
 		Dim reihenFolge As New List(Of Rezept)()
-		reihenFolge.AddRange(AuswahlRezepte)
+		' A selection of Nothing means the whole cookbook.
+		reihenFolge.AddRange(If(AuswahlRezepte, kochbuch.Rezepte.Values))
 
 
 		' The names and their original positions are sorted together, so the table of contents

@@ -13,11 +13,13 @@ Public Class ExportLatex
 
     Public Sub Export(ByVal Datei As String)
         ' Names and recipes go into parallel arrays so that Array.Sort can order the recipes
-        ' by name. An empty selection yields a document with no sections.
-        Dim rezeptnamen() As String = New String(AuswahlRezepte.Count - 1) {}
-        Dim rezepteExport() As Rezept = New Rezept(AuswahlRezepte.Count - 1) {}
+        ' by name. An empty selection yields a document with no sections, and Nothing means the
+        ' whole cookbook.
+        Dim auswahl = If(AuswahlRezepte, kochbuch.Rezepte.Values)
+        Dim rezeptnamen() As String = New String(auswahl.Count - 1) {}
+        Dim rezepteExport() As Rezept = New Rezept(auswahl.Count - 1) {}
         Dim i As Integer = 0
-        For Each r As Rezept In AuswahlRezepte
+        For Each r As Rezept In auswahl
             rezeptnamen(i) = r.Name
             rezepteExport(i) = r
             i += 1
@@ -58,7 +60,7 @@ Public Class ExportLatex
             ZipDatei(FolderTo & FileTo, Stream, d, Zip)
         Else
             If Overwrite OrElse Not IO.File.Exists(IO.Path.Combine(FolderTo, FileTo)) Then
-                Using ziel As New FileStream(IO.Path.Combine(FolderTo, FileTo), System.IO.FileMode.OpenOrCreate, System.IO.FileAccess.Write)
+                Using ziel As New FileStream(IO.Path.Combine(FolderTo, FileTo), System.IO.FileMode.Create, System.IO.FileAccess.Write)
                     Using Stream
                         ' The copy starts at the beginning, so a position already advanced by
                         ' the caller does not matter for seekable streams.

@@ -27,7 +27,8 @@ Public Class ExportRTF
         file.Write("{\stylesheet{\s0\f0\fs40\ql Ueberschrift;}{\s1\f0\fs20\ql Inhalt;}{\s2\f0\fs20\qr Kategorie;}}")
         Dim inhalt As New System.Text.StringBuilder()
         file.Write("\viewkind4\uc1\pard\f0\fs20")
-        For Each recipe As Rezept In Me.AuswahlRezepte
+        ' A selection of Nothing means the whole cookbook.
+        For Each recipe As Rezept In If(Me.AuswahlRezepte, Me.kochbuch.Rezepte.Values)
             ' The right-aligned category line is only written when the recipe has categories.
             If recipe.Kategorien.Count > 0 Then
                 file.Write("\s2\qr ")

@@ -2,7 +2,7 @@ Imports System.IO, System.Text
 
 ''' <summary>
 ''' Each line that starts with "[RECIPE_TITLE]_" (in any case) begins a recipe. All other tags are
-''' looked up from that line onward.
+''' looked up from that line up to the next recipe's title line.
 ''' </summary>
 Public Class ImportRBK
     Implements ImportFileHandler
@@ -53,26 +53,29 @@ Public Class ImportRBK
                 Rezept.Kategorien.Add(kategorieID)
                 ' 15 is the length of "[RECIPE_TITLE]_", so the title is the rest of that line.
                 If Zeilen(i).Length > 15 Then Rezept.Name = Zeilen(i).Substring(15)
+                ' The tags are looked up only up to the next recipe's title line.
+                Dim posNextTitle = Array.FindIndex(Zeilen, i + 1, Function(z) z.StartsWith("[RECIPE_TITLE]_", StringComparison.OrdinalIgnoreCase))
+                If posNextTitle = -1 Then posNextTitle = Zeilen.Length
                 'Get category
                 If kategorienImportieren Then
                     ' The tag must match the whole line exactly. The value is taken from the
                     ' following line.
-                    Dim posCategory = Array.IndexOf(Zeilen, "[RECIPE_CATEGORY]", i)
+                    Dim posCategory = Array.IndexOf(Zeilen, "[RECIPE_CATEGORY]", i, posNextTitle - i)
                     if posCategory>-1 AndAlso posCategory + 1 < Zeilen.Length Then
                         Rezept.Kategorien.Add(cookbook.AddNewCategory(Zeilen(posCategory + 1), ""))
                     End If
                 End If
                 ' Get author
-                Dim posAuthor = Array.IndexOf(Zeilen, "[RECIPE_AUTHOR]", i)
+                Dim posAuthor = Array.IndexOf(Zeilen, "[RECIPE_AUTHOR]", i, posNextTitle - i)
                 If posAuthor > -1 AndAlso posAuthor + 1 < Zeilen.Length Then
                     Rezept.Anmerkung = Zeilen(posAuthor + 1)
                 End If
 
                 ' The end marker is found first, then the nearest begin marker before it. If there
-                ' is no end marker, the block runs to the last line.
-                Dim posEndIngredients = Array.IndexOf(Zeilen, "[END INGREDIENTS]", i)
-                If posEndIngredients = -1 Then posEndIngredients = Zeilen.Length
-                Dim posBeginIngredients = Array.LastIndexOf(Zeilen, "[BEGIN INGREDIENTS]", posEndIngredients - 1)
+                ' is no end marker, the block runs to the recipe's last line.
+                Dim posEndIngredients = Array.IndexOf(Zeilen, "[END INGREDIENTS]", i, posNextTitle - i)
+                If posEndIngredients = -1 Then posEndIngredients = posNextTitle
+                Dim posBeginIngredients = Array.LastIndexOf(Zeilen, "[BEGIN INGREDIENTS]", posEndIngredients - 1, posEndIngredients - i)
                 If posBeginIngredients > -1 Then
                     Dim Zutaten = New StringBuilder()
                     For j = posBeginIngredients + 1 To posEndIngredients - 1
@@ -84,7 +87,7 @@ Public Class ImportRBK
                 ' Zubereitung
                 Dim posEndInstructions = i + 1
                 Dim posEndNode As Integer = -1
-                While posEndInstructions < Zeilen.Length
+                While posEndInstructions < posNextTitle
                     ' Unlike the other tags, this is a case-insensitive prefix match on the marker
                     ' including its trailing "_".
                     If Zeilen(posEndInstructions).StartsWith("[END INSTRUCTIONS]_", StringComparison.OrdinalIgnoreCase) Then
@@ -93,10 +96,10 @@ Public Class ImportRBK
                     End If
                     posEndInstructions += 1
                 End While
-                If posEndNode = -1 Then posEndNode = Zeilen.Length
+                If posEndNode = -1 Then posEndNode = posNextTitle
                     
 
-                Dim posBeginInstructions = Array.LastIndexOf(Zeilen, "[BEGIN INSTRUCTIONS]", posEndNode - 1)
+                Dim posBeginInstructions = Array.LastIndexOf(Zeilen, "[BEGIN INSTRUCTIONS]", posEndNode - 1, posEndNode - i)
                 If posBeginInstructions > -1 Then
                     Dim Zubereitung = New StringBuilder()
                     For j = posBeginInstructions + 1 To posEndNode - 1

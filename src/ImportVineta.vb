@@ -94,25 +94,32 @@ Public Class ImportVineta
                             rezept.Bewertung = wertung
                         End If
 
+                        ' Set when ReadElementString has already moved the reader to the next node.
+                        Dim gelesen As Boolean = False
                         Do Until reader.NodeType = XmlNodeType.EndElement AndAlso (reader.Name = "Rezept" OrElse reader.Name = "Cocktail")
-                            If Not reader.Read() Then
+                            If Not gelesen AndAlso Not reader.Read() Then
                                 Throw New Exception("Reading recipe file failed: reached end of file unexpectedly")
                             End If
+                            gelesen = False
                             If reader.NodeType = XmlNodeType.Element AndAlso Not reader.IsEmptyElement Then
                                 Select Case reader.Name
                                     Case "Name"
                                         rezept.Name = RemoveFormatting(reader.ReadElementString("Name"))
+                                        gelesen = True
                                     Case "Rubrik"
                                         ' Each Rubrik entry calls AddNewCategory. Whether
                                         ' repeated names are merged is up to KochbuchData.
                                         If kategorienImportieren Then rezept.Kategorien.Add(cookbook.AddNewCategory(RemoveFormatting(reader.ReadElementString("Rubrik").Trim), ""))
+                                        gelesen = kategorienImportieren
                                     Case "Wertung"
                                         If Integer.TryParse(reader.ReadElementString("Wertung"), wertung) Then
                                             If wertung > 5 Then wertung = 5 Else If wertung < 0 Then wertung = 0
                                             rezept.Bewertung = wertung
                                         End If
+                                        gelesen = True
                                     Case "Geschmack"
                                         Dim gt = RemoveFormatting(reader.ReadElementString("Geschmack").Trim)
+                                        gelesen = True
                                         If gt.Length > 0 Then
                                             If anmerkung.Length > 0 Then anmerkung.Append("; ")
                                             anmerkung.Append(gt)
@@ -172,10 +179,10 @@ Public Class ImportVineta
         Do Until xml.NodeType = XmlNodeType.EndElement AndAlso xml.Name = tagname
             If xml.NodeType = XmlNodeType.Element AndAlso xml.Name = subElementName Then
                 ' ReadElementString throws if the sub element contains child elements, and
-                ' that aborts the whole import.
+                ' that aborts the whole import. It leaves the reader on the next node, so only
+                ' other nodes are read past.
                 sb.AppendLine(xml.ReadElementString.TrimEnd())
-            End If
-            If Not xml.Read Then
+            ElseIf Not xml.Read Then
                 Throw New Exception("Reading recipe file failed: reached end of file unexpectedly")
             End If
         Loop

@@ -24,7 +24,7 @@ Public Class Kategorien
     End Function
     Public Function GetNotExistingName(name As String) As String
         ' A trailing "-number" is continued: "Kuchen-2" tries "Kuchen-3" first.
-        Dim m As Match = Regex.Match(name, "(.*-)([0-9]*)$")
+        Dim m As Match = Regex.Match(name, "(.*-)([0-9]+)$")
         Dim prefix As String, i As Integer
         If m.Success Then
             prefix = m.Groups(1).Value

@@ -81,8 +81,10 @@ Friend Class MergeJob
     Private Function HoleAltesRezept(ByVal uid As Long, ByVal version As Long) As RezeptUid
         Trace.TraceInformation("Fetch old version {0} of recipe {1}", version, uid)
         Dim kbs As New KochbuchServerData
-        kbs.RezepteServerÖffnen(server.ServerAPI.HoleAltesRezept(uid, version))
-        If kbs.Rezepte.Count > 0 Then
+        ' Nothing from the server (304 or 404) holds no recipe.
+        Dim stream = server.ServerAPI.HoleAltesRezept(uid, version)
+        If stream IsNot Nothing Then kbs.RezepteServerÖffnen(stream)
+        If kbs.Rezepte IsNot Nothing AndAlso kbs.Rezepte.Count > 0 Then
             Trace.TraceInformation("Downloaded old version {0} of recipe {1} from the server", version, uid)
             Return kbs.Rezepte(0)
         End If

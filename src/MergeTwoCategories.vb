@@ -56,6 +56,7 @@ Public Class MergeTwoCategories
 
     Public Overrides Sub redo()
         Try
+            kData.BeginChanges()
             Dim kategorieAktuell = kData.FindCategoryByKey(secondCategoryKey)
             ' Redo is refused when the second category is gone or was edited since the undo.
             If kategorieAktuell Is Nothing OrElse Not kategorieAktuell.IsContentEqual(undoCategory) Then Throw New NotUndoableException

@@ -158,6 +158,7 @@ Friend Class PushJob
             Else
                 Trace.TraceError("Error pushing to server: {0}", [error])
             End If
+            server.RaisePushCompleted(False)
             MyBase.Completed(sender, e)
             Return
         End If

@@ -71,6 +71,8 @@ Friend Class RefreshJob
       ' even when the merge throws; the inner pair is nested inside it.
       kdata.BeginChanges()
       Dim needOldVersions As Boolean
+      ' Set while the inner BeginChanges below has no EndChanges yet.
+      Dim innerChanges As Boolean
       Try
          Using trans = server.db.BeginTransaction()
             ' Inside the transaction, so if anything below throws, the Using block disposes it
@@ -78,6 +80,7 @@ Friend Class RefreshJob
             server.db.SetCurrentSyncVersion(kdata.Sync.Version, data.SyncVersion)
 
             kdata.BeginChanges()
+            innerChanges = True
             Dim newCategories As New List(Of Kategorie)
 
             'Neue und geänderte Kategorien hinzufügen
@@ -274,8 +277,10 @@ Friend Class RefreshJob
                End If
             Next
 
-            ' Inner EndChanges before commit; the outer one runs in Finally.
+            ' Inner EndChanges before commit; the outer one runs in Finally, and so does the inner
+            ' one when the merge throws.
             kdata.EndChanges()
+            innerChanges = False
             trans.Commit()
          End Using
 
@@ -291,6 +296,7 @@ Friend Class RefreshJob
          kdata.Sync.Version = data.SyncVersion
          server.pub.LastSuccessfulRefresh = Date.UtcNow
       Finally
+         If innerChanges Then kdata.EndChanges()
          kdata.EndChanges()
       End Try
 

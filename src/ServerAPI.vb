@@ -103,12 +103,15 @@ Public Class ServerAPI
     Public Function DownloadDeletedRecipes(page As Integer, count As Integer) As Stream
         Dim request As HttpWebRequest = HttpHelper.BuildGetRequest(sServer & "syncs/deleted/" & page & "/" & count, cookieContainer)
         Dim response As WebResponse = GetResponse(request)
+        ' Nothing on 304 or 404, as in HoleRezeptListe.
+        If response Is Nothing Then Return Nothing
         Return response.GetResponseStream
     End Function
 
     Public Function HoleAltesRezept(uid As Long, version As Long) As Stream
         Dim request As HttpWebRequest = HttpHelper.BuildGetRequest(sServer & "syncs/getRecipe/" & uid & "/" & version, cookieContainer)
         Dim response As WebResponse = GetResponse(request)
+        If response Is Nothing Then Return Nothing
         Return response.GetResponseStream
     End Function
 
@@ -177,6 +180,8 @@ Public Class ServerAPI
         Catch ex As WebException When ex.Response IsNot Nothing AndAlso CType(ex.Response, HttpWebResponse).StatusCode = HttpStatusCode.NotFound
             response = ex.Response
         End Try
+        ' GetResponse answers a 404 with Nothing: the picture was not uploaded.
+        If response Is Nothing Then Return False
         result = ToDictionary(response.GetResponseStream, Encoding.UTF8)
         Return CBool(result("result"))
     End Function

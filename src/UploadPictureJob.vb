@@ -61,19 +61,21 @@ Friend Class UploadPictureJob
          Return
       End If
       Dim dn = IO.Path.Combine(kochbuchBilderPfad, bild.Dateiname)
-      Dim im = Drawing.Image.FromFile(dn)
-      ' A picture over MaximumImagePixels is shrunk into the thumbnail folder at quality 90, and
-      ' that copy is uploaded with its new size.
-      Dim ts = ThumbnailImageCreator.FitSizeInPixels(im.Size, kdata.Sync.MaximumImagePixels)
-      If ts <> im.Size Then
-         Dim tbildName = IO.Path.Combine(kochbuchBilderThumbPfad, bild.Dateiname)
-         IO.Directory.CreateDirectory(kochbuchBilderThumbPfad)
-         ThumbnailImageCreator.CompressResizeImage(dn, tbildName, ts, 90, True)
-         Trace.TraceInformation("Uploading thumbnail")
-         e.Result = server.ServerAPI.uploadPicture(tbildName, bild.Hash, True, ts)
-      Else
-         e.Result = server.ServerAPI.uploadPicture(dn, bild.Hash, False, ts)
-      End If
+      ' The picture is disposed at the end, so its file is not kept locked.
+      Using im = Drawing.Image.FromFile(dn)
+         ' A picture over MaximumImagePixels is shrunk into the thumbnail folder at quality 90, and
+         ' that copy is uploaded with its new size.
+         Dim ts = ThumbnailImageCreator.FitSizeInPixels(im.Size, kdata.Sync.MaximumImagePixels)
+         If ts <> im.Size Then
+            Dim tbildName = IO.Path.Combine(kochbuchBilderThumbPfad, bild.Dateiname)
+            IO.Directory.CreateDirectory(kochbuchBilderThumbPfad)
+            ThumbnailImageCreator.CompressResizeImage(dn, tbildName, ts, 90, True)
+            Trace.TraceInformation("Uploading thumbnail")
+            e.Result = server.ServerAPI.uploadPicture(tbildName, bild.Hash, True, ts)
+         Else
+            e.Result = server.ServerAPI.uploadPicture(dn, bild.Hash, False, ts)
+         End If
+      End Using
    End Sub
 
    Protected Overrides Sub Completed(sender As Object, e As RunWorkerCompletedEventArgs)

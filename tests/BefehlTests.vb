@@ -118,7 +118,11 @@ Public Class BefehlTests
             Assert.Equal({"Suppen", "Eintöpfe"}, KategorieNamen(buch))
             Assert.Equal({"Eintöpfe"}, KategorienVon(buch, b))
             Assert.Equal({"Suppen"}, KategorienVon(buch, a))
+            ' the redo reports its changes as one batch
+            Dim meldungen = 0
+            AddHandler buch.Data.DataChanged, Sub(k, r, bilder) meldungen += 1
             buch.Manager.Redo()
+            Assert.Equal(1, meldungen)
             Assert.Equal({"Suppen und Eintöpfe"}, KategorienVon(buch, b))
         End Using
     End Sub

@@ -82,6 +82,22 @@ Public Class BuchTests
     End Sub
 
     <Fact>
+    Public Sub ÄltereBuchdateiMitLeererUndDoppelterKategorie()
+        Using buch = New TestBuch()
+            ' Version 4, a category without recipes written as an empty element, and a second
+            ' category of the same name, which gets a free one.
+            File.WriteAllText(buch.Datei, "<Speicherungen><Version>4</Version><Kategorien>" &
+                              "<Kategorie Name=""Suppen-"" Beschreibung="""" Key=""1"" />" &
+                              "<Kategorie Name=""Suppen-"" Beschreibung="""" Key=""2""><Rezept Key=""1"" Name=""Suppe"" Bild="""" Quelle="""" Anmerkung="""" Kategorien="""">" &
+                              "<Zutaten>Wasser</Zutaten><Zubereitung>Kochen.</Zubereitung></Rezept></Kategorie></Kategorien></Speicherungen>")
+            buch.Öffnen()
+            Assert.Empty(buch.View.Fehler)
+            Assert.Equal({"Suppen-", "Suppen--2"}, buch.Data.Kategorien.Select(Function(k) k.Name))
+            Assert.Equal({"Suppen--2"}, ImportTests.Kategorien(buch, ImportTests.Rezept(buch, "Suppe")))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub BackupErstellenKopiertBuchUndMenüs()
         Using buch = New TestBuch().Öffnen()
             buch.Speichern()

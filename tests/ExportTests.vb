@@ -97,7 +97,8 @@ Public Class ExportTests
     Public Sub WebseiteInOrdnerUndZip()
         Using b = Buch()
             Dim ordner = Path.Combine(b.Ordner, "Webseite")
-            Dim export As New ExportHtml(b.Data, b.Data.Rezepte.Values, b.BilderOrdner, b.ThumbOrdner)
+            ' no selection: the whole book
+            Dim export As New ExportHtml(b.Data, Nothing, b.BilderOrdner, b.ThumbOrdner)
             export.ExportHTML(ordner, "Mein Kochbuch", True, True, True, -1, New Size(800, 600), False)
             Assert.Equal({"Bilder/klein/kuchen.png.jpg", "Bilder/klein/suppe.jpg.jpg", "Bilder/klein/tee.jpg.jpg", "Bilder/kuchen.png", "Bilder/suppe.jpg", "index.htm", "style.css"}, Dateien(ordner))
             PrüfeIndex(b, File.ReadAllText(Path.Combine(ordner, "index.htm"), Encoding.UTF8))
@@ -120,7 +121,7 @@ Public Class ExportTests
     Public Sub LatexMitAbschnittenNachNamen()
         Using b = Buch()
             Dim datei = Path.Combine(b.Ordner, "buch.tex")
-            Dim export As New ExportLatex(b.Data, b.Data.Rezepte.Values, b.BilderOrdner, b.ThumbOrdner)
+            Dim export As New ExportLatex(b.Data, Nothing, b.BilderOrdner, b.ThumbOrdner)
             export.Export(datei)
             Dim tex = File.ReadAllText(datei)
             Assert.StartsWith("\documentclass", tex)

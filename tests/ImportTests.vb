@@ -1,4 +1,5 @@
 Imports System.Text
+Imports System.Text.RegularExpressions
 Imports ValdaVio.KochbuchLib
 
 ''' <summary>
@@ -78,8 +79,10 @@ Schmoren."
     Public Sub RbkRipUndRecipeMLMitKategorienUndSonderzeichen()
         Using buch = New TestBuch().Öffnen()
             Dim ordner = Path.Combine(buch.Ordner, "Import")
-            Dim ergebnis = Importiere(buch, True, True, Datei(ordner, "a.rbk", Rbk), Datei(ordner, "b.rip", Rip), Datei(ordner, "c.xml", RecipeML))
-            Assert.Equal(3, ergebnis.RezepteCount)
+            ' a recipe without ingredients, author and category before the cake
+            Dim brot = "[RECIPE_TITLE]_Brot" & vbCrLf & "[BEGIN INSTRUCTIONS]" & vbCrLf & "Backen." & vbCrLf & "[END INSTRUCTIONS]_" & vbCrLf
+            Dim ergebnis = Importiere(buch, True, True, Datei(ordner, "a.rbk", brot & Rbk), Datei(ordner, "b.rip", Rip), Datei(ordner, "c.xml", RecipeML))
+            Assert.Equal(4, ergebnis.RezepteCount)
             Assert.Equal({"a.rbk", "b.rip", "c.xml"}, ergebnis.DateiNamen)
 
             Dim kuchen = Rezept(buch, "Apfelkuchen")
@@ -87,6 +90,9 @@ Schmoren."
             Assert.Equal("Backen.", kuchen.Zubereitung)
             Assert.Equal("Oma", kuchen.Anmerkung)
             Assert.Equal({"Importiert", "Kuchen"}, Kategorien(buch, kuchen))
+            Dim brotRezept = Rezept(buch, "Brot")
+            Assert.Equal(("", "Backen.", ""), (brotRezept.Zutaten, brotRezept.Zubereitung, brotRezept.Anmerkung))
+            Assert.Equal({"Importiert"}, Kategorien(buch, brotRezept))
 
             Dim gulasch = Rezept(buch, "Gulasch")
             Assert.Equal("1 kg Rindfleisch" & vbCrLf & "¼ l Wein", gulasch.Zutaten)
@@ -104,16 +110,19 @@ Schmoren."
 
     <Fact>
     Public Sub VinetaMitDtdUndEntitätenOhneKategorien()
-        Using buch = New TestBuch().Öffnen()
-            Dim ergebnis = Importiere(buch, False, False, Datei(Path.Combine(buch.Ordner, "Import"), "vineta.xml", Vineta))
-            Assert.True(String.IsNullOrEmpty(ergebnis.Fehler))
-            Dim spätzle = Rezept(buch, "Käsespätzle")
-            Assert.Equal("500 g Mehl" & vbCrLf & "1/2 l Wasser", spätzle.Zutaten)
-            Assert.Equal("Teig schlagen." & vbCrLf & "Schaben.", spätzle.Zubereitung)
-            Assert.Equal("alkoholhaltig; würzig wie Smørrebrød", spätzle.Anmerkung)
-            Assert.Equal(5, spätzle.Bewertung)
-            Assert.Equal({"Importiert"}, Kategorien(buch, spätzle))
-        End Using
+        ' formatted, then written without whitespace between the elements
+        For Each inhalt In {Vineta, Regex.Replace(Vineta, ">\s+<", "><")}
+            Using buch = New TestBuch().Öffnen()
+                Dim ergebnis = Importiere(buch, False, False, Datei(Path.Combine(buch.Ordner, "Import"), "vineta.xml", inhalt))
+                Assert.True(String.IsNullOrEmpty(ergebnis.Fehler))
+                Dim spätzle = Rezept(buch, "Käsespätzle")
+                Assert.Equal("500 g Mehl" & vbCrLf & "1/2 l Wasser", spätzle.Zutaten)
+                Assert.Equal("Teig schlagen." & vbCrLf & "Schaben.", spätzle.Zubereitung)
+                Assert.Equal("alkoholhaltig; würzig wie Smørrebrød", spätzle.Anmerkung)
+                Assert.Equal(5, spätzle.Bewertung)
+                Assert.Equal({"Importiert"}, Kategorien(buch, spätzle))
+            End Using
+        Next
     End Sub
 
     <Fact>

@@ -1,5 +1,6 @@
 Imports System.Net
 Imports System.Net.Sockets
+Imports Mono.Data.Sqlite
 Imports ValdaVio.KochbuchLib
 
 ''' <summary>
@@ -65,6 +66,9 @@ Public Class SyncTests
             WarteAufPush(A, Sub() Synchronisiert(token, A))
             TestBuch.WarteBis(Function() gespeichert)
             B = Synchronisiert(token)
+            ' What B took over in that refresh brings a push and one more refresh of its own; the
+            ' books are used once that refresh is done, so B takes in nothing by itself meanwhile.
+            TestBuch.WarteAuf(Sub(fertig) AddHandler B.Manager.Server.RefreshComplete, Sub() fertig(), Sub() Exit Sub)
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
@@ -208,6 +212,11 @@ Public Class SyncTests
             TestBuch.WarteAuf(Sub(fertig) AddHandler a.Manager.Server.UploadedPicture, Sub() fertig(), Sub() a.Manager.Server.SynchronizeNow())
             TestBuch.WarteAuf(Sub(fertig) AddHandler b.Manager.NewPictureAvailable, Sub(bild, ok) If ok Then fertig(), Sub() Aktualisieren(b))
             Assert.Equal(File.ReadAllBytes(a.BilderOrdner & "suppe.jpg"), File.ReadAllBytes(b.BilderOrdner & "suppe.jpg"))
+
+            ' a picture file deleted in b is downloaded again by its next check
+            File.Delete(b.BilderOrdner & "suppe.jpg")
+            TestBuch.WarteAuf(Sub(fertig) AddHandler b.Manager.NewPictureAvailable, Sub(bild, ok) If ok Then fertig(), Sub() b.Manager.Server.SynchronizeNow())
+            Assert.Equal(File.ReadAllBytes(a.BilderOrdner & "suppe.jpg"), File.ReadAllBytes(b.BilderOrdner & "suppe.jpg"))
         End Using
     End Sub
 
@@ -216,11 +225,56 @@ Public Class SyncTests
         Using bücher As New ZweiBücher(NeuesKonto())
             Dim a = bücher.A, b = bücher.B
             WarteAufPush(a, Sub() a.NeuesRezept("Kuchen"))
-            ' b still stands at the older version when it pushes its own recipe
+            ' b still stands at the older version when it pushes its own recipe: that push is
+            ' refused and reported, and the one after a refresh goes through
+            Dim gepusht As New List(Of Boolean)
+            AddHandler b.Manager.Server.PushCompleted, Sub(ok) gepusht.Add(ok)
             WarteAufPush(b, Sub() b.NeuesRezept("Salat"))
+            Assert.Equal({False, True}, gepusht)
             Assert.Contains("Kuchen", b.Data.Rezepte.Values.Select(Function(r) r.Name))
             Aktualisieren(a)
             Assert.Equal({"Kuchen", "Salat", "Suppe"}, a.Data.Rezepte.Values.Select(Function(r) r.Name).OrderBy(Function(n) n))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub GelösterKonfliktLöschtNurDieAltenStändeSeinesRezepts()
+        Dim ordner = TestBuch.NeuerOrdner()
+        Directory.CreateDirectory(ordner)
+        Using db As New Database(Path.Combine(ordner, "db.sqlite"))
+            Dim suppe As New RezeptUid With {.Name = "Suppe"}
+            db.AddRezeptToCache(suppe)
+            db.AddRezeptToCache(suppe, 3)
+            db.AddConflictedRezept(suppe.Uid, 3)
+            ' another recipe's conflict leaves the soup's copies alone
+            db.ResolveConflict(suppe.Uid + 1)
+            Assert.NotNull(db.GetRezeptFromCache(suppe.Uid, 3))
+            db.ResolveConflict(suppe.Uid)
+            Assert.Null(db.GetRezeptFromCache(suppe.Uid, 3))
+            Assert.Equal("Suppe", db.GetRezeptFromCache(suppe.Uid).Name)
+            Assert.Empty(db.GetConflicts())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DatenbankEinerÄlterenVersionWirdAktualisiert()
+        Dim ordner = TestBuch.NeuerOrdner()
+        Directory.CreateDirectory(ordner)
+        Using db As New SqliteConnection("Data Source=" & Path.Combine(ordner, "db.sqlite"))
+            db.Open()
+            Using cmd = db.CreateCommand()
+                ' the tables of version 2
+                cmd.CommandText = "CREATE TABLE rezepte_cache(name TEXT NOT NULL DEFAULT '', zutaten TEXT NOT NULL DEFAULT '', zubereitung TEXT NOT NULL DEFAULT '', anmerkung TEXT NOT NULL DEFAULT '', quelle TEXT NOT NULL DEFAULT '', zubereitungszeit TEXT NOT NULL DEFAULT '', kochzeit TEXT NOT NULL DEFAULT '', personenzahl TEXT NOT NULL DEFAULT '', bewertung INTEGER NOT NULL DEFAULT 0, schwierigkeitsgrad INTEGER NOT NULL DEFAULT 0, bilder TEXT NOT NULL DEFAULT '', uid INTEGER NOT NULL, version INTEGER NOT NULL, PRIMARY KEY(uid, version));" &
+                    "CREATE TABLE conflicted_rezepte(uid INTEGER PRIMARY KEY, version_origin INTEGER NOT NULL, version_remote INTEGER NOT NULL);" &
+                    "CREATE TABLE rezepte_kategorien_cache(rezept_uid INTEGER NOT NULL, kategorie_uid INTEGER NOT NULL, version INTEGER NOT NULL);" &
+                    "CREATE TABLE bilder(name TEXT NOT NULL PRIMARY KEY, hash TEXT, last_changed LONG NOT NULL DEFAULT 0, need_download INTEGER NOT NULL DEFAULT 0, need_upload INTEGER NOT NULL DEFAULT 0);" &
+                    "PRAGMA user_version = 2;"
+                cmd.ExecuteNonQuery()
+            End Using
+        End Using
+        Using buch = New TestBuch(ordner).Öffnen()
+            Assert.Empty(buch.View.Fehler)
+            Assert.Equal(0, buch.Manager.Server.RecipeConflictCount())
         End Using
     End Sub
 
