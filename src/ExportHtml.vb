@@ -102,7 +102,11 @@ Public Class ExportHtml
 								' großen Thumb exportieren
 								If Qualität = -1 Then
 									' größten Thumb kopieren
-									AddFile(pfad, bildOrdner, bildName, New System.IO.FileStream(pfad, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.ReadWrite), False, zip)
+									' Using closes the picture file, which AddFile leaves open in an
+									' archive or when the file is already there.
+									Using original As New System.IO.FileStream(pfad, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.ReadWrite)
+										AddFile(pfad, bildOrdner, bildName, original, False, zip)
+									End Using
 								Else
 									Dim img = ThumbnailImageCreator.CompressResizeImage(pfad, Auflösung, Qualität)
 									AddFile(pfad, bildOrdner, bildName & ".jpg", img, False, zip)
@@ -157,8 +161,8 @@ Public Class ExportHtml
 				fi = New System.IO.FileInfo(FileFrom).LastWriteTime
 			End If
 			If Not String.IsNullOrEmpty(FolderTo) Then
-				' Zip entry names always use "/" as separator.
-				FolderTo = FolderTo & "/"
+				' Zip entry names always use "/" as separator, also inside FolderTo.
+				FolderTo = FolderTo.Replace("\"c, "/"c) & "/"
 			End If
 			ZipDatei(FolderTo & FileTo, Stream, fi, Zip)
 		Else
@@ -207,23 +211,25 @@ Public Class ExportHtml
 			End If
 
 			Inhalt.Append("<div class=""RezeptInfos"">")
+			' Separators are only added after text of this recipe's infos.
+			Dim infosStart = Inhalt.Length
 			If .Personenzahl.Length > 0 Then
 				Inhalt.Append(KochbuchManager.Übersetzen.Translate("Personenanzahl")).Append(" ").Append(HTMLEntity(.Personenzahl))
 			End If
 			If .Zubereitungszeit.Length > 0 Then
-				If Inhalt.Length > 0 Then
+				If Inhalt.Length > infosStart Then
 					Inhalt.Append("       ")
 				End If
 				Inhalt.Append(KochbuchManager.Übersetzen.Translate("Vorbereitungszeit")).Append(" ").Append(HTMLEntity(.Zubereitungszeit))
 			End If
 			If .Kochzeit.Length > 0 Then
-				If Inhalt.Length > 0 Then
+				If Inhalt.Length > infosStart Then
 					Inhalt.Append("       ")
 				End If
 				Inhalt.Append(KochbuchManager.Übersetzen.Translate("Kochzeit")).Append(" ").Append(HTMLEntity(.Kochzeit))
 			End If
 			If .Bewertung > 0 Then
-				If Inhalt.Length > 0 Then
+				If Inhalt.Length > infosStart Then
 					Inhalt.Append("<br/>")
 				End If
 				' The text comes from the key "Bewertung" & value, e.g. rating 4 uses key
@@ -233,7 +239,7 @@ Public Class ExportHtml
 			' Difficulty shares the rating's line, or starts a new one when there is no
 			' rating.
 			If .Schwierigkeitsgrad > 0 Then
-				If Inhalt.Length > 0 Then
+				If Inhalt.Length > infosStart Then
 					If .Bewertung = 0 Then
 						Inhalt.Append("<br/>")
 					Else
@@ -242,7 +248,7 @@ Public Class ExportHtml
 				End If
 				Inhalt.Append(KochbuchManager.Übersetzen.Translate("Schwierigkeitsgrad")).Append(" ").Append(KochbuchManager.Übersetzen.Translate("Schwierigkeit" & .Schwierigkeitsgrad)).Append(" (").Append(.Schwierigkeitsgrad).Append("/5)")
 			End If
-			If Inhalt.Length > 0 Then
+			If Inhalt.Length > infosStart Then
 				Inhalt.Append("<br/>")
 			End If
 

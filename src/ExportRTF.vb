@@ -199,7 +199,8 @@ Public Class ExportRTF
                         file.Write(c)
                     Else
                         file.Write("\u")
-                        file.Write(AscW(c))
+                        ' RTF reads the number as a signed 16-bit value.
+                        file.Write(If(AscW(c) > 32767, AscW(c) - 65536, AscW(c)))
                         file.Write("?")
                     End If
             End Select

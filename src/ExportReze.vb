@@ -182,17 +182,19 @@ Public Class ExportReze
                                     readStream = Nothing
                                 End Try
                                 If readStream IsNot Nothing Then
-                                    If datB.Length < readStream.Length Then datB = New Byte(readStream.Length - 1) {}
-                                    readStream.Read(datB, 0, readStream.Length)
-                                    entry = New ZipEntry(Zielpfad & p)
-                                    entry.IsUnicodeText = True
-                                    ' The entry time is the source picture's last write time,
-                                    ' also for recompressed pictures.
-                                    entry.DateTime = New System.IO.FileInfo(s).LastWriteTime
-                                    entry.Size = readStream.Length
-                                    zip.PutNextEntry(entry)
-                                    zip.Write(datB, 0, readStream.Length)
-                                    readStream.Close()
+                                    ' Using closes the picture file also when writing the entry fails.
+                                    Using readStream
+                                        If datB.Length < readStream.Length Then datB = New Byte(readStream.Length - 1) {}
+                                        readStream.Read(datB, 0, readStream.Length)
+                                        entry = New ZipEntry(Zielpfad & p)
+                                        entry.IsUnicodeText = True
+                                        ' The entry time is the source picture's last write time,
+                                        ' also for recompressed pictures.
+                                        entry.DateTime = New System.IO.FileInfo(s).LastWriteTime
+                                        entry.Size = readStream.Length
+                                        zip.PutNextEntry(entry)
+                                        zip.Write(datB, 0, readStream.Length)
+                                    End Using
                                 End If
                                 bilderExportiert.Add(p)
                             End If

@@ -80,6 +80,8 @@ Public Class ImportRIP
             ' and the preparation runs from the second marker to the end of the file.
             Dim indexStart As Integer = Array.IndexOf(lines, "{*****}")
             Dim indexEnde As Integer = Array.IndexOf(lines, "{**********}")
+            ' Without the second marker the ingredients run to the end and there is no preparation.
+            If indexEnde = -1 Then indexEnde = lines.Length
 
             Dim z As New StringBuilder
             For i As Integer = indexStart + 1 To indexEnde - 1

@@ -258,8 +258,9 @@ Public Class KochbuchData
             rezeptChanged(recipeKey)
 
             EndChanges()
+            Return True
         End If
-        Return True
+        Return False
     End Function
 #Disable Warning BC42301 ' XML-Kommentar wurde ignoriert, da er ungültig ist.
     ''' <param name="serverRezept">Die Kategorien im Rezept sind die uid-Rezepte</param>

@@ -134,6 +134,7 @@ Public Class KochbuchFileWatcher
                     MenüDateiStream = New FileStream(kochbuchMenüsPfad, FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.Read)
                     Return
                 Catch
+                    If kKochbuchDateiStream IsNot Nothing Then kKochbuchDateiStream.Close()
                     kKochbuchDateiStream = Nothing
                     MenüDateiStream = Nothing
                 End Try
@@ -175,6 +176,7 @@ Public Class KochbuchFileWatcher
         If Not Me.disposedValue Then
             If disposing Then
                 fswKochbuchDatei.Dispose()
+                tmrReloadRequired.Dispose()
                 If kKochbuchDateiStream IsNot Nothing Then kKochbuchDateiStream.Dispose()
                 If MenüDateiStream IsNot Nothing Then MenüDateiStream.Dispose()
             End If

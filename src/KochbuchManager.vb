@@ -661,6 +661,7 @@ Public Class KochbuchManager
             If disposing Then
                 'dispose managed state (managed objects).
                 Me.listenerImport.Dispose()
+                Me.tmrAutosave.Dispose()
                 If Me.kochbuchFile IsNot Nothing Then Me.kochbuchFile.Dispose()
                 Me.StopSyncServer()
                 Me.kochbuchFile = Nothing

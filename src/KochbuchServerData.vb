@@ -105,7 +105,7 @@ Public Class KochbuchServerData
                                 ' The bilder attribute must be present. "a.jpg/b.jpg/" gives two
                                 ' names.
                                 neuesRezept.Bilder.AddRange(XMLReader.GetAttribute("bilder").Split(New Char() {"/"c}, StringSplitOptions.RemoveEmptyEntries))
-                                neuesRezept.uUid = CInt(XMLReader.GetAttribute("uid"))
+                                neuesRezept.uUid = CLng(XMLReader.GetAttribute("uid"))
                                 neuesRezept.Bewertung = CByte(XMLReader.GetAttribute("bewertung"))
                                 neuesRezept.Schwierigkeitsgrad = CByte(XMLReader.GetAttribute("schwierigkeitsgrad"))
                                 neuesRezept.Quelle = XMLReader.GetAttribute("quelle")

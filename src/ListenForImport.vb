@@ -37,7 +37,7 @@ Public Class ListenForImport
                 End Try
                 Exit Do
             Loop
-            If port <> portEnd Then
+            If port <= portEnd Then
                 kochbuchSocket.BeginAcceptTcpClient(AddressOf KochbuchClientConnected, Nothing)
                 ' Published through the port file so another instance can find this listener with
                 ' GetPort.

@@ -297,7 +297,7 @@ Public Class Merge
 
     Public Shared Function IsSingleLineConflict(ByVal originalLine As String, ByVal myLine As String, ByVal theirLine As String) As Boolean
         Try
-            ac(originalLine, myLine, theirLine)
+            MergeSingleLine(originalLine, myLine, theirLine)
             Return False
         Catch ex As MergeException
             Return True

@@ -68,7 +68,7 @@ Friend Class MergeJob
                 If newUid IsNot Nothing Then _
                 oldRecipieConflictsR.Add(newUid)
             Catch ex As Exception
-                Trace.TraceError("Error downloading old version {0} of recipe {1} from the server: {0}", kdata.Sync.Version, conflict.Uid, ex.Message)
+                Trace.TraceError("Error downloading old version {0} of recipe {1} from the server: {2}", kdata.Sync.Version, conflict.Uid, ex.Message)
             End Try
         Next
 		' Index 0 holds origin versions and index 1 holds current-sync versions. Completed reads

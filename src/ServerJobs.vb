@@ -74,20 +74,21 @@ Class CheckNetworkJob
         Trace.TraceInformation("Pinging {0} ...", Host)
         Try
 
-            Dim piSender As New Ping()
-            Dim data As String = "aaaaaaaaaaaaaaaaaaaaaaaaaaaaaaaa"
-            Dim buffer() As Byte = Encoding.ASCII.GetBytes(data)
-            Dim timeout As Integer = 1000
-            ' The ping sends a 32-byte payload with a 1000 ms timeout. Socket and ping exceptions
-            ' count as failure; other exceptions propagate.
-            Dim pResponse As PingReply = piSender.Send([Host], timeout, buffer)
-            If pResponse.Status = IPStatus.Success Then
-                Trace.TraceInformation("Ping successful, RTT: {0}", pResponse.RoundtripTime)
-                Return True
-            Else
-                Trace.TraceInformation("Ping failed: {0}", pResponse.Status.ToString)
-                Return False
-            End If
+            Using piSender As New Ping()
+                Dim data As String = "aaaaaaaaaaaaaaaaaaaaaaaaaaaaaaaa"
+                Dim buffer() As Byte = Encoding.ASCII.GetBytes(data)
+                Dim timeout As Integer = 1000
+                ' The ping sends a 32-byte payload with a 1000 ms timeout. Socket and ping exceptions
+                ' count as failure; other exceptions propagate.
+                Dim pResponse As PingReply = piSender.Send([Host], timeout, buffer)
+                If pResponse.Status = IPStatus.Success Then
+                    Trace.TraceInformation("Ping successful, RTT: {0}", pResponse.RoundtripTime)
+                    Return True
+                Else
+                    Trace.TraceInformation("Ping failed: {0}", pResponse.Status.ToString)
+                    Return False
+                End If
+            End Using
         Catch ex As SocketException
             Trace.TraceError("Ping failed: {0}", ex.Message)
             Return False
