@@ -16,7 +16,7 @@ Public Class ExportReze
     ''' RezepteDatei is the recipe file, or the archive when ZipFile is set. Qualität -1 copies
     ''' pictures unchanged, and any other value recompresses them to Größe with that quality.
     ''' </summary>
-    Public Sub az(ByVal RezepteDatei As String, ByVal ExportMenüs As Boolean, ByVal ExportBilder As Boolean, ByVal Größe As Size, ByVal Qualität As Integer, ByVal ZipFile As Boolean)
+    Public Sub Export(ByVal RezepteDatei As String, ByVal ExportMenüs As Boolean, ByVal ExportBilder As Boolean, ByVal Größe As Size, ByVal Qualität As Integer, ByVal ZipFile As Boolean)
         If ZipFile Then
             ExportierenZip(RezepteDatei, ExportMenüs, AuswahlRezepte, ExportBilder, Größe, Qualität)
         Else

@@ -53,7 +53,7 @@ Public Class Import
     ''' recipes use and, optionally, all menus. Returns Nothing when the selection returns Nothing.
     ''' Without a view, everything in importSpeicherung is imported.
     ''' </summary>
-    Public Function ba(ByVal importSpeicherung As KochbuchData, Optional ByVal importErrorMessages As String = "") As ImportResult
+    Public Function Importieren(ByVal importSpeicherung As KochbuchData, Optional ByVal importErrorMessages As String = "") As ImportResult
         ' Hash aufbauen, der schnelle Suchfunktionen ermöglicht
         ' (wird beim Import sehr oft verwendet)
         SetzeHashs()

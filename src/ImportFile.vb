@@ -2,7 +2,7 @@ Imports System.IO
 Imports ICSharpCode.SharpZipLib.Zip
 
 ''' <summary>
-''' Reads every file into one shared KochbuchData and hands it to Import.ba once. Selection and
+''' Reads every file into one shared KochbuchData and hands it to Import.Importieren once. Selection and
 ''' conflict handling therefore cover all files together.
 ''' </summary>
 Public Class ImportFile
@@ -37,15 +37,15 @@ Public Class ImportFile
         Dim importRes = New ImportResult
         ' Import der Dateien
         For Each datei In files
-            ' Errors are collected per file and passed on to ba. A file that raises
+            ' Errors are collected per file and passed on to Importieren. A file that raises
             ' ImportException does not stop the others.
             importRes.add(Me.Import(datei, ImportCookbook))
         Next
         '
         ' Import aufrufen
         '
-        Dim ba As Import = New Import(kochbuch, kochbuchBilderPfad, mainView)
-        Dim res = ba.ba(ImportCookbook, importRes.Fehler)
+        Dim importer As New Import(kochbuch, kochbuchBilderPfad, mainView)
+        Dim res = importer.Importieren(ImportCookbook, importRes.Fehler)
         ' Temp Ordner entfernen
         For Each path In importRes.ExtractedZipPathsToDelete
             Try

@@ -722,7 +722,7 @@ Public Class KochbuchManager
                         Dim importer As New Import(Me, kochbuchBilderPfad, mMainView)
                         Dim importerteRezepte As New ImportRKMM(programmSprache, rKMMKategorienImportieren, ersetzeSonderzeichen)
 
-                        Dim result = importer.ba(importerteRezepte.ImportRK_MMRezepte(clipboardText), "")
+                        Dim result = importer.Importieren(importerteRezepte.ImportRK_MMRezepte(clipboardText), "")
                         If result Is Nothing Then Return Nothing
 
                         If mMainView IsNot Nothing Then mMainView.SelectRecipes(result.ImportRezeptKeys, 0, True)

@@ -5,8 +5,8 @@ Public Class Merge
     Public Const ConflictMarkingsMiddle As String = "||||"
     Public Const ConflictMarkingsEnd As String = "|}}"
    
-    Public Shared Function ac(ByVal OriginalText As String, ByVal MyText As String, ByVal TheirText As String, Optional ByVal conflictAsText As Boolean = False) As String
-        Return ac(OriginalText, MyText, TheirText, Environment.NewLine, conflictAsText)
+    Public Shared Function MergeText(ByVal OriginalText As String, ByVal MyText As String, ByVal TheirText As String, Optional ByVal conflictAsText As Boolean = False) As String
+        Return MergeText(OriginalText, MyText, TheirText, Environment.NewLine, conflictAsText)
     End Function
 
     ''' <summary>
@@ -15,7 +15,7 @@ Public Class Merge
     ''' they pair up across the lists. Added entries stand for none, so only their own side advances
     ''' past them.
     ''' </summary>
-    Public Shared Function ac(ByVal OriginalText As String, ByVal MyText As String, ByVal TheirText As String, ByVal newline As String, Optional ByVal conflictAsText As Boolean = False) As String
+    Public Shared Function MergeText(ByVal OriginalText As String, ByVal MyText As String, ByVal TheirText As String, ByVal newline As String, Optional ByVal conflictAsText As Boolean = False) As String
         Dim deMy As clsDiff = New clsDiff(OriginalText, MyText, newline)
         Dim ouMy As List(Of Line) = deMy.diff()
         Dim deServer As clsDiff = New clsDiff(OriginalText, TheirText, newline)
@@ -207,9 +207,9 @@ Public Class Merge
     End Function
 
     ''' <summary>
-    ''' This is the same paired walk as in ac, applied to the parts of one line. Any pairing it
-    ''' cannot resolve throws MergeException, and the caller decides whether to mark the conflict as
-    ''' text.
+    ''' This is the same paired walk as in MergeText, applied to the parts of one line. Any pairing
+    ''' it cannot resolve throws MergeException, and the caller decides whether to mark the conflict
+    ''' as text.
     ''' </summary>
     Private Shared Function MergeLineParts(myParts As IList(Of Part), theirParts As IList(Of Part)) As IList(Of Part)
         Dim dif As New List(Of Part)
@@ -288,7 +288,7 @@ Public Class Merge
     ''' </summary>
     Public Shared Function IsConflict(ByVal OriginalText As String, ByVal MyText As String, ByVal TheirText As String) As Boolean
         Try
-            ac(OriginalText, MyText, TheirText)
+            MergeText(OriginalText, MyText, TheirText)
             Return False
         Catch ex As MergeException
             Return True

@@ -11,8 +11,8 @@ Public Class MergeRezept
         rezeptResult.uUid = rezeptOriginal.Uid
         rezeptResult.Key = rezeptLokal.Key
         rezeptResult.Name = Merge.MergeSingleLine(rezeptOriginal.Name, rezeptLokal.Name, rezeptServer.Name, conflictAsText)
-        rezeptResult.Zutaten = Merge.ac(rezeptOriginal.Zutaten, rezeptLokal.Zutaten, rezeptServer.Zutaten, conflictAsText)
-        rezeptResult.Zubereitung = Merge.ac(rezeptOriginal.Zubereitung, rezeptLokal.Zubereitung, rezeptServer.Zubereitung, conflictAsText)
+        rezeptResult.Zutaten = Merge.MergeText(rezeptOriginal.Zutaten, rezeptLokal.Zutaten, rezeptServer.Zutaten, conflictAsText)
+        rezeptResult.Zubereitung = Merge.MergeText(rezeptOriginal.Zubereitung, rezeptLokal.Zubereitung, rezeptServer.Zubereitung, conflictAsText)
         rezeptResult.Anmerkung = Merge.MergeSingleLine(rezeptOriginal.Anmerkung, rezeptLokal.Anmerkung, rezeptServer.Anmerkung, conflictAsText)
         rezeptResult.Quelle = Merge.MergeSingleLine(rezeptOriginal.Quelle, rezeptLokal.Quelle, rezeptServer.Quelle, conflictAsText)
         rezeptResult.Personenzahl = Merge.MergeSingleLine(rezeptOriginal.Personenzahl, rezeptLokal.Personenzahl, rezeptServer.Personenzahl, conflictAsText)
@@ -22,7 +22,7 @@ Public Class MergeRezept
         Try
             ' Rating never asks for conflict text. Any exception from the merge or from CInt keeps
             ' the local rating.
-            rezeptResult.Bewertung = CInt(Merge.ac(CStr(rezeptOriginal.Bewertung), CStr(rezeptLokal.Bewertung), CStr(rezeptServer.Bewertung), False))
+            rezeptResult.Bewertung = CInt(Merge.MergeText(CStr(rezeptOriginal.Bewertung), CStr(rezeptLokal.Bewertung), CStr(rezeptServer.Bewertung), False))
         Catch
             rezeptResult.Bewertung = rezeptLokal.Bewertung
         End Try
@@ -30,7 +30,7 @@ Public Class MergeRezept
         Try
             ' Unlike the rating, this passes conflictAsText through. If the merged text is not
             ' numeric, CInt throws and the catch keeps the local value.
-            rezeptResult.Schwierigkeitsgrad = CInt(Merge.ac(CStr(rezeptOriginal.Schwierigkeitsgrad), CStr(rezeptLokal.Schwierigkeitsgrad), CStr(rezeptServer.Schwierigkeitsgrad), conflictAsText))
+            rezeptResult.Schwierigkeitsgrad = CInt(Merge.MergeText(CStr(rezeptOriginal.Schwierigkeitsgrad), CStr(rezeptLokal.Schwierigkeitsgrad), CStr(rezeptServer.Schwierigkeitsgrad), conflictAsText))
         Catch
             rezeptResult.Schwierigkeitsgrad = rezeptLokal.Schwierigkeitsgrad
         End Try

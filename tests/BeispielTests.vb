@@ -23,9 +23,9 @@ Public Class BeispielTests
             quelle.NeuesRezept("Eigenes Rezept", "Eigenes")
             Dim export As New ExportReze(quelle.Data, Nothing, quelle.BilderOrdner, quelle.ThumbOrdner)
             Directory.CreateDirectory(dateien)
-            export.az(Path.Combine(dateien, "buch.reze"), False, False, Size.Empty, -1, False)
+            export.Export(Path.Combine(dateien, "buch.reze"), False, False, Size.Empty, -1, False)
             quelle.Data.Rezepte.Values.Single().Name = "Gezipptes Rezept"
-            export.az(Path.Combine(dateien, "buch.zip"), False, False, Size.Empty, -1, True)
+            export.Export(Path.Combine(dateien, "buch.zip"), False, False, Size.Empty, -1, True)
         End Using
         Dim formate = {ImportTests.Datei(dateien, "a.rbk", ImportTests.Rbk), ImportTests.Datei(dateien, "b.rip", ImportTests.Rip),
                        ImportTests.Datei(dateien, "c.xml", ImportTests.RecipeML), ImportTests.Datei(dateien, "d.xml", ImportTests.Vineta),

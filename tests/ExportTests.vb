@@ -53,7 +53,7 @@ Public Class ExportTests
             Dim ziel = Path.Combine(b.Ordner, "Export")
             Directory.CreateDirectory(ziel)
             Dim export As New ExportReze(b.Data, Rezepte(b, "Suppe", "Tee & Co_1 {x} 50%"), b.BilderOrdner, b.ThumbOrdner)
-            export.az(Path.Combine(ziel, "Auswahl.reze"), True, True, Size.Empty, -1, False)
+            export.Export(Path.Combine(ziel, "Auswahl.reze"), True, True, Size.Empty, -1, False)
             Assert.Equal({"Auswahl RezepteBilder/suppe.jpg", "Auswahl RezepteBilder/thumb/tee.jpg", "Auswahl.mnu", "Auswahl.reze"}, Dateien(ziel))
             Assert.Equal(File.ReadAllBytes(b.BilderOrdner & "suppe.jpg"), File.ReadAllBytes(Path.Combine(ziel, "Auswahl RezepteBilder", "suppe.jpg")))
             Using reze = File.OpenRead(Path.Combine(ziel, "Auswahl.reze")), mnu = File.OpenRead(Path.Combine(ziel, "Auswahl.mnu"))
@@ -66,7 +66,7 @@ Public Class ExportTests
             ' recompressed pictures all go into the main folder
             Dim klein = Path.Combine(b.Ordner, "Klein")
             Directory.CreateDirectory(klein)
-            export.az(Path.Combine(klein, "Klein.reze"), False, True, New Size(30, 30), 80, False)
+            export.Export(Path.Combine(klein, "Klein.reze"), False, True, New Size(30, 30), 80, False)
             Assert.Equal({"Klein RezepteBilder/suppe.jpg", "Klein RezepteBilder/tee.jpg", "Klein.reze"}, Dateien(klein))
             Using bild = Image.FromFile(Path.Combine(klein, "Klein RezepteBilder", "suppe.jpg"))
                 Assert.Equal(New Size(30, 20), bild.Size)
@@ -74,7 +74,7 @@ Public Class ExportTests
 
             Dim zip = Path.Combine(b.Ordner, "Buch.zip")
             Dim alle As New ExportReze(b.Data, Nothing, b.BilderOrdner, b.ThumbOrdner)
-            alle.az(zip, True, True, Size.Empty, -1, True)
+            alle.Export(zip, True, True, Size.Empty, -1, True)
             Assert.Equal({"Buch RezepteBilder/kuchen.png", "Buch RezepteBilder/suppe.jpg", "Buch RezepteBilder/thumb/tee.jpg", "Buch.mnu", "Buch.reze"}, ZipEinträge(zip))
             Assert.Equal(New FileInfo(zip).Length, alle.GetExportSize())
         End Using
@@ -163,7 +163,7 @@ Public Class ExportTests
             Dim eins As New ExportReze(b.Data, Rezepte(b, "Suppe", "Tee & Co_1 {x} 50%"), b.BilderOrdner, b.ThumbOrdner)
             Assert.Equal(New FileInfo(b.BilderOrdner & "suppe.jpg").Length, eins.GetPictureSize(False))
             Assert.Throws(Of ArgumentException)(Sub() eins.SendEmail("Hallo"))
-            eins.az(datei, False, False, Size.Empty, -1, False)
+            eins.Export(datei, False, False, Size.Empty, -1, False)
             Assert.True(eins.IsEmailSizeOk())
             eins.SendEmail("Guten Appetit")
 

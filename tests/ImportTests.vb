@@ -211,7 +211,7 @@ Schmoren."
             Dim datei = Path.Combine(quelle.Ordner, "Export", "Mein Buch.reze")
             Directory.CreateDirectory(Path.GetDirectoryName(datei))
             Dim export As New ExportReze(quelle.Data, Nothing, quelle.BilderOrdner, quelle.ThumbOrdner)
-            export.az(datei, True, True, Drawing.Size.Empty, -1, False)
+            export.Export(datei, True, True, Drawing.Size.Empty, -1, False)
 
             Dim ergebnis = Importiere(ziel, False, False, datei)
             Assert.Equal(2, ergebnis.RezepteCount)
@@ -228,7 +228,7 @@ Schmoren."
             Dim zip = Path.Combine(quelle.Ordner, "Export", "Buch.zip")
             Directory.CreateDirectory(Path.GetDirectoryName(zip))
             Dim export As New ExportReze(quelle.Data, Nothing, quelle.BilderOrdner, quelle.ThumbOrdner)
-            export.az(zip, True, True, Drawing.Size.Empty, -1, True)
+            export.Export(zip, True, True, Drawing.Size.Empty, -1, True)
             Dim kaputt = Datei(Path.Combine(quelle.Ordner, "Export"), "kaputt.rez", "<Speicherungen><Version>5</Version><Kategorien>")
 
             Dim ergebnis = Importiere(ziel, False, False, kaputt, zip)
@@ -245,7 +245,7 @@ Schmoren."
         Using quelle = Quellbuch(), ziel = New TestBuch().Öffnen()
             Dim datei = Path.Combine(quelle.Ordner, "Export", "X.reze")
             Directory.CreateDirectory(Path.GetDirectoryName(datei))
-            Call New ExportReze(quelle.Data, Nothing, quelle.BilderOrdner, quelle.ThumbOrdner).az(datei, True, False, Drawing.Size.Empty, -1, False)
+            Call New ExportReze(quelle.Data, Nothing, quelle.BilderOrdner, quelle.ThumbOrdner).Export(datei, True, False, Drawing.Size.Empty, -1, False)
             Dim zip = Path.Combine(quelle.Ordner, "X.zip")
             Using z = ICSharpCode.SharpZipLib.Zip.ZipFile.Create(zip)
                 z.BeginUpdate()
@@ -269,7 +269,7 @@ Schmoren."
             quelle.Data.Menüs.Add(menü)
             Dim datei = Path.Combine(quelle.Ordner, "Export", "AC.reze")
             Directory.CreateDirectory(Path.GetDirectoryName(datei))
-            Call New ExportReze(quelle.Data, {a, c}, quelle.BilderOrdner, quelle.ThumbOrdner).az(datei, True, False, Drawing.Size.Empty, -1, False)
+            Call New ExportReze(quelle.Data, {a, c}, quelle.BilderOrdner, quelle.ThumbOrdner).Export(datei, True, False, Drawing.Size.Empty, -1, False)
 
             Importiere(ziel, False, False, datei)
             Dim einträge = ziel.Data.Menüs.Single().FindMenüPunktByName("Montag").Rezepte

@@ -10,27 +10,27 @@ Public Class MergeTests
 
     <Fact>
     Public Sub ZeilenBeiderSeitenWerdenÜbernommen()
-        Assert.Equal("a" & vbLf & "B" & vbLf & "c" & vbLf & "d" & vbLf, Merge.ac("a" & vbLf & "b" & vbLf & "c", "a" & vbLf & "B" & vbLf & "c", "a" & vbLf & "b" & vbLf & "c" & vbLf & "d", vbLf))
+        Assert.Equal("a" & vbLf & "B" & vbLf & "c" & vbLf & "d" & vbLf, Merge.MergeText("a" & vbLf & "b" & vbLf & "c", "a" & vbLf & "B" & vbLf & "c", "a" & vbLf & "b" & vbLf & "c" & vbLf & "d", vbLf))
         ' a line deleted on one side and one inserted on the other
-        Assert.Equal("x" & vbLf & "a" & vbLf & "c" & vbLf, Merge.ac("a" & vbLf & "b" & vbLf & "c", "a" & vbLf & "c", "x" & vbLf & "a" & vbLf & "b" & vbLf & "c", vbLf))
+        Assert.Equal("x" & vbLf & "a" & vbLf & "c" & vbLf, Merge.MergeText("a" & vbLf & "b" & vbLf & "c", "a" & vbLf & "c", "x" & vbLf & "a" & vbLf & "b" & vbLf & "c", vbLf))
         ' the same change on both sides is taken once
-        Assert.Equal("a" & vbLf & "B" & vbLf, Merge.ac("a" & vbLf & "b", "a" & vbLf & "B", "a" & vbLf & "B", vbLf))
+        Assert.Equal("a" & vbLf & "B" & vbLf, Merge.MergeText("a" & vbLf & "b", "a" & vbLf & "B", "a" & vbLf & "B", vbLf))
     End Sub
 
     <Fact>
     Public Sub GleicheZeileVerschiedenGeändertIstEinKonflikt()
-        Assert.Throws(Of MergeException)(Function() Merge.ac("a" & vbLf & "b", "a" & vbLf & "mein b", "a" & vbLf & "dein b", vbLf))
+        Assert.Throws(Of MergeException)(Function() Merge.MergeText("a" & vbLf & "b", "a" & vbLf & "mein b", "a" & vbLf & "dein b", vbLf))
         ' a line deleted on one side and changed on the other
         Assert.True(Merge.IsConflict("a" & vbCrLf & "b", "a", "a" & vbCrLf & "c"))
         Assert.Equal("a" & vbLf & "{{| Meine Version:" & vbLf & "mein b" & vbLf & "|||| Server-Version:" & vbLf & "dein b" & vbLf & "|}}" & vbLf,
-                     Merge.ac("a" & vbLf & "b", "a" & vbLf & "mein b", "a" & vbLf & "dein b", vbLf, True))
+                     Merge.MergeText("a" & vbLf & "b", "a" & vbLf & "mein b", "a" & vbLf & "dein b", vbLf, True))
     End Sub
 
     <Fact>
     Public Sub TeileEinerZeileWerdenZusammengeführt()
         Assert.Equal("Meersalz und weißer Pfeffer", Merge.MergeSingleLine("Salz und Pfeffer", "Salz und weißer Pfeffer", "Meersalz und Pfeffer"))
         ' different changes of different words of the same line
-        Assert.Equal("250 g Weizenmehl" & vbLf, Merge.ac("200 g Mehl", "250 g Mehl", "200 g Weizenmehl", vbLf))
+        Assert.Equal("250 g Weizenmehl" & vbLf, Merge.MergeText("200 g Mehl", "250 g Mehl", "200 g Weizenmehl", vbLf))
         Assert.Throws(Of MergeException)(Function() Merge.MergeSingleLine("Salz", "Meersalz", "Steinsalz"))
         Assert.Equal("{{| Meine Version:" & vbLf & "Meersalz" & vbLf & "|||| Server-Version:" & vbLf & "Steinsalz" & vbLf & "|}}" & vbLf,
                      Merge.MergeSingleLine("Salz", "Meersalz", "Steinsalz", vbLf, True))
