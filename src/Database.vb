@@ -188,9 +188,7 @@ Public Class Database
             qInsertRezeptCache.Parameters.Add("personenzahl", DbType.String)
             qInsertRezeptCache.Parameters.Add("bewertung", DbType.Int32)
             qInsertRezeptCache.Parameters.Add("schwierigkeitsgrad", DbType.Int32)
-            ' The parameter name comes from TABLE_NAME_bilder, so it only matches @bilder in the
-            ' SQL while that constant stays "bilder".
-            qInsertRezeptCache.Parameters.Add(TABLE_NAME_bilder, DbType.String)
+            qInsertRezeptCache.Parameters.Add("bilder", DbType.String)
             qInsertRezeptCache.Parameters.Add("uid", DbType.Int64)
             qInsertRezeptCache.Parameters.Add("version", DbType.Int64)
 
@@ -210,7 +208,7 @@ Public Class Database
             qUpdateRezeptCache.Parameters.Add("personenzahl", DbType.String)
             qUpdateRezeptCache.Parameters.Add("bewertung", DbType.Int32)
             qUpdateRezeptCache.Parameters.Add("schwierigkeitsgrad", DbType.Int32)
-            qUpdateRezeptCache.Parameters.Add(TABLE_NAME_bilder, DbType.String)
+            qUpdateRezeptCache.Parameters.Add("bilder", DbType.String)
             qUpdateRezeptCache.Parameters.Add("uid", DbType.Int64)
             qUpdateRezeptCache.Parameters.Add("version", DbType.Int64)
 
@@ -258,7 +256,7 @@ Public Class Database
             For Each bildName As String In rezept.Bilder
                 bilder &= bildName & "/"
             Next
-            insertCommand.Parameters(TABLE_NAME_bilder).Value = bilder
+            insertCommand.Parameters("bilder").Value = bilder
             insertCommand.Parameters("uid").Value = rezept.Uid
             insertCommand.Parameters("version").Value = version
             insertCommand.ExecuteNonQuery()
@@ -842,9 +840,9 @@ Public Class Database
                 ' after the commit above.
                 If getPageSize(db) < 4096 Then
                     setPageSize(db, 4096)
-                    vaccum(db)
+                    vacuum(db)
                 ElseIf getPageSize(db) * getFreelistCount(db) > 3 * 1024 * 1024 Then
-                    vaccum(db)
+                    vacuum(db)
                 End If
 
                 success = True
@@ -888,7 +886,7 @@ Public Class Database
             cmd.ExecuteNonQuery()
         End Sub
 
-        Private Sub vaccum(db As SqliteConnection)
+        Private Sub vacuum(db As SqliteConnection)
             Dim cmd As SqliteCommand = db.CreateCommand()
             cmd.CommandText = "VACUUM"
             cmd.ExecuteNonQuery()

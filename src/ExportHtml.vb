@@ -85,14 +85,14 @@ Public Class ExportHtml
 				' several recipes is written once.
 				If Bilder AndAlso .Bilder.Count > 0 AndAlso Not geprüfteBilder.ContainsKey(.Bilder(0)) Then
 					Dim pfad As String
-					Dim thumb As Boolean = True
+					Dim großesBild As Boolean = True
 					Dim bildName As String
 
 					bildName = .Bilder(0)
 					geprüfteBilder.Add(bildName, Nothing)
-					pfad = KochbuchData.GetPicturePath(bildName, thumb, kochbuchBilderPfad, kochbuchBilderThumbPfad)
+					pfad = KochbuchData.GetPicturePath(bildName, großesBild, kochbuchBilderPfad, kochbuchBilderThumbPfad)
 					If pfad IsNot Nothing Then
-						If thumb Then
+						If großesBild Then
 							' kleinen Thumb exportieren
 							AddFile(pfad, thumbOrdner, bildName & ".jpg", ThumbnailImageCreator.CompressResizeImage(pfad, New System.Drawing.Size(200, 200), 70), False, zip)
 							' With Qualität = -1 the original is copied under its own name.

@@ -116,29 +116,29 @@ Public Class ExportRTF
     ''' </summary>
     Private Sub ExportPictures(ByVal pictureSize As Size, ByVal pictureQuality As Integer, ByVal onlyFirstPicture As Boolean, ByVal file As StreamWriter, ByVal recipe As Rezept)
         For Each picture As String In recipe.Bilder
-            Dim matchs As Boolean = True
-            Dim thumb As String = KochbuchData.GetPicturePath(picture, matchs, kochbuchBilderPfad, kochbuchBilderThumbPfad)
-            If thumb Is Nothing Then Continue For
+            Dim isBigPicture As Boolean = True
+            Dim picturePath As String = KochbuchData.GetPicturePath(picture, isBigPicture, kochbuchBilderPfad, kochbuchBilderThumbPfad)
+            If picturePath Is Nothing Then Continue For
             Try
                 Dim format As String
                 Dim memory As Stream
                 ' Quality -1 embeds JPEG and PNG files unchanged, while other formats are
                 ' converted to JPEG with Size.Empty and quality 90.
                 If pictureQuality = -1 Then
-                    Select Case Path.GetExtension(thumb).ToLowerInvariant()
+                    Select Case Path.GetExtension(picturePath).ToLowerInvariant()
                         Case ".jpg", ".jpeg"
                             format = "\jpegblip"
-                            memory = New IO.FileStream(thumb, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
+                            memory = New IO.FileStream(picturePath, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
                         Case ".png"
                             format = "\pngblip"
-                            memory = New IO.FileStream(thumb, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
+                            memory = New IO.FileStream(picturePath, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
                         Case Else
                             format = "\jpegblip"
-                            memory = ThumbnailImageCreator.CompressResizeImage(thumb, Size.Empty, 90)
+                            memory = ThumbnailImageCreator.CompressResizeImage(picturePath, Size.Empty, 90)
                     End Select
                 Else
                     format = "\jpegblip"
-                    memory = ThumbnailImageCreator.CompressResizeImage(thumb, pictureSize, pictureQuality)
+                    memory = ThumbnailImageCreator.CompressResizeImage(picturePath, pictureSize, pictureQuality)
                 End If
                 Using memory
                     ' The image is decoded only to read its size, and the stream is then

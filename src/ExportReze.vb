@@ -77,12 +77,12 @@ Public Class ExportReze
                 System.IO.Directory.CreateDirectory(ThumbPfad)
                 For Each r As Rezept In ExportRezepte
                     For Each p As String In r.Bilder
-                        Dim k As Boolean = True
-                        ' k is passed in as True and may be changed by GetPicturePath. After
-                        ' the call it chooses the main folder or the thumb folder as the copy
-                        ' target.
-                        Dim s As String = KochbuchData.GetPicturePath(p, k, Me.kochbuchBilderPfad, Me.kochbuchBilderThumbPfad)
-                        If s IsNot Nothing Then
+                        Dim großesBild As Boolean = True
+                        ' großesBild is passed in as True and may be changed by GetPicturePath.
+                        ' After the call it chooses the main folder or the thumb folder as the
+                        ' copy target.
+                        Dim bildPfad As String = KochbuchData.GetPicturePath(p, großesBild, Me.kochbuchBilderPfad, Me.kochbuchBilderThumbPfad)
+                        If bildPfad IsNot Nothing Then
                             ' A picture already present in either folder is skipped, so
                             ' pictures shared by several recipes are written once and existing
                             ' files are left as they are.
@@ -91,12 +91,12 @@ Public Class ExportReze
                                     Try
                                         ' A failed copy is ignored, so one unreadable picture
                                         ' does not stop the export.
-                                        IO.File.Copy(s, IO.Path.Combine(If(k, Pfad, ThumbPfad), p))
+                                        IO.File.Copy(bildPfad, IO.Path.Combine(If(großesBild, Pfad, ThumbPfad), p))
                                     Catch : End Try
                                 Else
                                     ' Recompressed pictures always go into the main folder,
-                                    ' whatever k says.
-                                    ThumbnailImageCreator.CompressResizeImage(s, System.IO.Path.Combine(Pfad, p), Größe, Qualität, True)
+                                    ' whatever großesBild says.
+                                    ThumbnailImageCreator.CompressResizeImage(bildPfad, System.IO.Path.Combine(Pfad, p), Größe, Qualität, True)
                                 End If
                             End If
                         End If
@@ -162,21 +162,21 @@ Public Class ExportReze
                     Dim readStream As Stream
                     For Each r As Rezept In ExportRezepte
                         For Each p As String In r.Bilder
-                            Dim k As Boolean = True
-                            Dim s As String = KochbuchData.GetPicturePath(p, k, Me.kochbuchBilderPfad, Me.kochbuchBilderThumbPfad)
-                            If s IsNot Nothing AndAlso bilderExportiert.IndexOf(p) <= -1 Then
+                            Dim großesBild As Boolean = True
+                            Dim bildPfad As String = KochbuchData.GetPicturePath(p, großesBild, Me.kochbuchBilderPfad, Me.kochbuchBilderThumbPfad)
+                            If bildPfad IsNot Nothing AndAlso bilderExportiert.IndexOf(p) <= -1 Then
                                 Dim Zielpfad As String = Nothing
                                 Try
                                     If Qualität = -1 Then
-                                        If k Then
+                                        If großesBild Then
                                             Zielpfad = Pfad
                                         Else
                                             Zielpfad = ThumbPfad
                                         End If
-                                        readStream = IO.File.OpenRead(s)
+                                        readStream = IO.File.OpenRead(bildPfad)
                                     Else
                                         Zielpfad = Pfad
-                                        readStream = ThumbnailImageCreator.CompressResizeImage(s, Größe, Qualität)
+                                        readStream = ThumbnailImageCreator.CompressResizeImage(bildPfad, Größe, Qualität)
                                     End If
                                 Catch
                                     readStream = Nothing
@@ -190,7 +190,7 @@ Public Class ExportReze
                                         entry.IsUnicodeText = True
                                         ' The entry time is the source picture's last write time,
                                         ' also for recompressed pictures.
-                                        entry.DateTime = New System.IO.FileInfo(s).LastWriteTime
+                                        entry.DateTime = New System.IO.FileInfo(bildPfad).LastWriteTime
                                         entry.Size = readStream.Length
                                         zip.PutNextEntry(entry)
                                         zip.Write(datB, 0, readStream.Length)

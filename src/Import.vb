@@ -71,15 +71,15 @@ Public Class Import
                 Dim recipe = importSpeicherung.FindRezeptByKey(i)
                 If recipe IsNot Nothing Then
                     ImportSpeicherung2.AddRecipe(recipe)
-                    For Each Kategorie_I In recipe.Kategorien
-                        selectedCategories.Add(Kategorie_I)
+                    For Each kategorieKey In recipe.Kategorien
+                        selectedCategories.Add(kategorieKey)
                     Next
                 End If
             Next
-            For Each Kategorie_I In selectedRecipes.Item2
+            For Each kategorieKey In selectedRecipes.Item2
                 ' A selected category is kept only when at least one kept recipe references it.
-                If selectedCategories.Contains(Kategorie_I) Then
-                    ImportSpeicherung2.AddCategory(importSpeicherung.FindCategoryByKey(Kategorie_I))
+                If selectedCategories.Contains(kategorieKey) Then
+                    ImportSpeicherung2.AddCategory(importSpeicherung.FindCategoryByKey(kategorieKey))
                 End If
             Next
             If selectedRecipes.Item3 Then

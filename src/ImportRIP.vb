@@ -66,16 +66,16 @@ Public Class ImportRIP
         If lines.Length >= 4 Then
             Dim importiertCategory As Integer = cookbook.AddNewCategory(KochbuchManager.Übersetzen.Translate("ImportKategorie"), "")
 			
-			Dim rezepte As New Rezept
+			Dim rezept As New Rezept
 
-			rezepte.Kategorien.Add(importiertCategory)
+			rezept.Kategorien.Add(importiertCategory)
 
             ' Index 0 holds the name, 2 the category and 3 the note. Index 1 is not read.
-            rezepte.Name = lines(0)
+            rezept.Name = lines(0)
 			If (kategorienImportieren) Then
-				rezepte.Kategorien.Add(cookbook.AddNewCategory(lines(2).Trim, ""))
+				rezept.Kategorien.Add(cookbook.AddNewCategory(lines(2).Trim, ""))
 			End If
-			rezepte.Anmerkung = lines(3)
+			rezept.Anmerkung = lines(3)
             ' Each marker must match a whole line exactly. Ingredients lie between the markers,
             ' and the preparation runs from the second marker to the end of the file.
             Dim indexStart As Integer = Array.IndexOf(lines, "{*****}")
@@ -89,15 +89,15 @@ Public Class ImportRIP
                 ' break.
                 z.AppendLine(lines(i).TrimEnd)
 			Next
-			rezepte.Zutaten = Sonderzeichen(z.ToString())
+			rezept.Zutaten = Sonderzeichen(z.ToString())
 
             Dim zb As New StringBuilder
             For i As Integer = indexEnde + 1 To lines.Length - 1
                 zb.AppendLine(lines(i).TrimEnd)
 			Next
-			rezepte.Zubereitung = Sonderzeichen(zb.ToString())
+			rezept.Zubereitung = Sonderzeichen(zb.ToString())
 			
-            cookbook.AddNewRecipe(rezepte)
+            cookbook.AddNewRecipe(rezept)
         End If
 
     End Sub

@@ -55,7 +55,7 @@ Public Class ImportVineta
         Dim reader As New XmlTextReader(stream)
         ' The resolver answers every external entity request, including the DTD, with the
         ' embedded DTD resource, so entities declared there can be expanded.
-        reader.XmlResolver = New XmlResolver()
+        reader.XmlResolver = New VinetaDtdResolver()
         reader.EntityHandling = EntityHandling.ExpandEntities
 
         ' Reaching the end of input before the closing Rezepte or Cocktails tag throws.
@@ -201,7 +201,7 @@ End Class
 ''' <summary>
 ''' Ignores the requested URI and always returns the embedded Vineta DTD.
 ''' </summary>
-Public Class XmlResolver
+Public Class VinetaDtdResolver
     Inherits System.Xml.XmlResolver
     Public Sub New()
 

@@ -48,8 +48,8 @@ Public Class KochbuchManager
 
     Dim speicherer As SpeicherKochbuch
 
-    Private ad As String
-    Private Shared ReadOnly allowedPictureExtensions As String() = {".jpg", ".jpg", ".jpeg", ".gif", ".png", ".bmp", ".emf", ".wmf", ".ico"}
+    Private lastClipboardText As String
+    Private Shared ReadOnly allowedPictureExtensions As String() = {".jpg", ".jpeg", ".gif", ".png", ".bmp", ".emf", ".wmf", ".ico"}
 
     Public Event FilesReadOnlyChanged(ByVal isReadOnly As Boolean)
     Public Event Reloaded()
@@ -334,12 +334,12 @@ Public Class KochbuchManager
             If Path.GetExtension(filename).ToLower = ".bmp" Then
                 Try
                     Using bmp As New Bitmap(file)
-                        Dim pngFilename As String = Path.ChangeExtension(filename, ".jpg")
-                        Dim pngUniqueName As String = Path.Combine(Path.GetTempPath(), GetUniqueFilename(Path.GetTempPath(), pngFilename))
-                        ThumbnailImageCreator.CompressJPEG(bmp, pngUniqueName, 90)
+                        Dim jpgFilename As String = Path.ChangeExtension(filename, ".jpg")
+                        Dim jpgUniqueName As String = Path.Combine(Path.GetTempPath(), GetUniqueFilename(Path.GetTempPath(), jpgFilename))
+                        ThumbnailImageCreator.CompressJPEG(bmp, jpgUniqueName, 90)
 
-                        file = pngUniqueName
-                        filename = pngFilename
+                        file = jpgUniqueName
+                        filename = jpgFilename
                     End Using
                 Catch ex As Exception
                     Trace.TraceError("Error converting bitmap to PNG, continuing with BMP ""{0}"": {1}", file, ex.Message)
@@ -355,10 +355,10 @@ Public Class KochbuchManager
             End Try
 
             'get pictures with same hash
-            Dim mongoPictures = Server.GetPictureFileFromHash(hash)
-            If mongoPictures IsNot Nothing AndAlso IO.File.Exists(kochbuchBilderPfad & mongoPictures) Then
+            Dim sameHashPicture = Server.GetPictureFileFromHash(hash)
+            If sameHashPicture IsNot Nothing AndAlso IO.File.Exists(kochbuchBilderPfad & sameHashPicture) Then
                 'existing picture with same hash exists
-                Return mongoPictures
+                Return sameHashPicture
             Else
                 'remove forbidden characters
                 filename = filename.Replace("<", "_").Replace(">", "_").Replace(":", "_").Replace("/", "_").Replace("\", "_").Replace("!", "_").Replace("|", "_").Replace("?", "_").Replace("*", "_")
@@ -704,8 +704,8 @@ Public Class KochbuchManager
 
         ' The last checked text is stored before asking, so the same clipboard content is offered
         ' only once, even if the user declines.
-        If importText <> ad Then
-            ad = importText
+        If importText <> lastClipboardText Then
+            lastClipboardText = importText
 
             'Importtext testen nach RKMM/RZKN (eventuell inkompetent, aber geht schneller...)
             'RKMM und Rezeptkonverter haben IMMER "Meal-Master" in der ersten oder zweiten Zeile

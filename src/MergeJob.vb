@@ -50,9 +50,9 @@ Friend Class MergeJob
         For Each conflict In conflictsO
             If e.Cancel Then Return
             ' Nothing from the download is only logged, and the conflict is skipped in this run.
-            Dim newUid As RezeptUid = HoleAltesRezept(conflict.Uid, conflict.VersionOrigin)
-            If newUid IsNot Nothing Then
-                oldRecipieConflictsO.Add(newUid)
+            Dim altesRezept As RezeptUid = HoleAltesRezept(conflict.Uid, conflict.VersionOrigin)
+            If altesRezept IsNot Nothing Then
+                oldRecipieConflictsO.Add(altesRezept)
 			Else
                 Trace.TraceError("Error downloading old version of recipe {1} from the server: {0}", conflict.VersionOrigin, conflict.Uid)
             End If
@@ -64,9 +64,9 @@ Friend Class MergeJob
             ' Each download is caught separately so one failure does not stop the rest. The loop
             ' above has no catch, so an exception there ends DoWork and arrives as e.Error.
             Try
-                Dim newUid As RezeptUid = HoleAltesRezept(conflict.Uid, kdata.Sync.Version)
-                If newUid IsNot Nothing Then _
-                oldRecipieConflictsR.Add(newUid)
+                Dim altesRezept As RezeptUid = HoleAltesRezept(conflict.Uid, kdata.Sync.Version)
+                If altesRezept IsNot Nothing Then _
+                oldRecipieConflictsR.Add(altesRezept)
             Catch ex As Exception
                 Trace.TraceError("Error downloading old version {0} of recipe {1} from the server: {2}", kdata.Sync.Version, conflict.Uid, ex.Message)
             End Try
@@ -126,18 +126,18 @@ Friend Class MergeJob
                     ' version. If the server version or the local recipe is missing, only the
                     ' origin is cached.
                     Dim rNeu As RezeptUid = server.db.GetRezeptFromCache(conflict.Uid, kdata.Sync.Version)
-                    Dim rLocaL As Rezept = kdata.FindRezeptByUid(conflict.Uid)
-                    If rNeu IsNot Nothing AndAlso rLocaL IsNot Nothing Then
+                    Dim rLocal As Rezept = kdata.FindRezeptByUid(conflict.Uid)
+                    If rNeu IsNot Nothing AndAlso rLocal IsNot Nothing Then
                         Try
                             Trace.TraceInformation("Trying to merge")
 
                             Dim mRezept As Rezept = kdata.ConvertServerRezeptToLocal(rNeu)
-                            Dim mr As Rezept = MergeRezept.MergeRezept(kdata.ConvertServerRezeptToLocal(r), rLocaL, mRezept, False)
+                            Dim mr As Rezept = MergeRezept.MergeRezept(kdata.ConvertServerRezeptToLocal(r), rLocal, mRezept, False)
                             ' Marked Modified only when the merge result differs from the server
                             ' version, so an unchanged result is not pushed again.
                             mr.Modified = Not mr.IsContentEqual(mRezept)
 
-                            server.pub.ResolveRecipeConflict(rLocaL.Key, mr)
+                            server.pub.ResolveRecipeConflict(rLocal.Key, mr)
 
                             Trace.TraceInformation("Merge successfull")
                             Exit For

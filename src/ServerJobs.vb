@@ -191,18 +191,18 @@ Class LoginTokenJob
         Trace.TraceInformation("Login completed")
         Dim result As Dictionary(Of String, Object) = CType(e.Result, Dictionary(Of String, Object))
 
-        ' intError ends True on success: either "loggedIn" is true or the error is
+        ' loggedIn ends True on success: either "loggedIn" is true or the error is
         ' "already_logged_in". Any other error leaves it False.
-        Dim intError As Boolean
+        Dim loggedIn As Boolean
         If result.ContainsKey("error") Then
             If CStr(result("error")) = "already_logged_in" Then
-                intError = True
+                loggedIn = True
             End If
         Else
             ' When there is no "error", "loggedIn" must be present, because the indexer throws on
             ' a missing key.
-            intError = CBool(result("loggedIn"))
-            If intError Then
+            loggedIn = CBool(result("loggedIn"))
+            If loggedIn Then
                 Dim maxImagePixels As Long?
                 If result.ContainsKey("maxImagePixels") Then
                     maxImagePixels = CLng(result("maxImagePixels"))
@@ -249,8 +249,8 @@ Class LoginTokenJob
                 kdata.Sync.Email = DirectCast(result("email"), String)
             End If
         End If
-        server.RaiseLoginResult(token, intError, Nothing)
-        If intError Then
+        server.RaiseLoginResult(token, loggedIn, Nothing)
+        If loggedIn Then
             server.pub.StartRefresh()
         End If
         MyBase.Completed(sender, e)

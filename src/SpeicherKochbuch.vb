@@ -15,7 +15,7 @@ Public Class SpeicherKochbuch
     ''' Shared: only one background save runs at a time across all instances. It is cleared again
     ''' once a save finishes.
     ''' </summary>
-    Private Shared w As System.ComponentModel.BackgroundWorker
+    Private Shared speicherWorker As System.ComponentModel.BackgroundWorker
 
     Sub New(kochbuchDateiStream As Stream, kochbuch As KochbuchData)
         Me.New(kochbuchDateiStream, Nothing, kochbuch)
@@ -29,7 +29,7 @@ Public Class SpeicherKochbuch
     Public Sub Speichern(callback As Action(Of SaveKochbuchException), asyncronous As Boolean)
         ' While a background save is running, the call does nothing and the callback is never
         ' invoked.
-        If w Is Nothing Then
+        If speicherWorker Is Nothing Then
             ' Serialisation works on the result of Clone, not on the instance held by this object.
             Dim NewKochbuch As KochbuchData = kochbuch.Clone
             Dim SpeicherStream As New MemoryStream
@@ -91,60 +91,60 @@ Public Class SpeicherKochbuch
                                                                      End Function
 
             If (asyncronous) Then
-                w = New System.ComponentModel.BackgroundWorker
-                w.WorkerSupportsCancellation = True
+                speicherWorker = New System.ComponentModel.BackgroundWorker
+                speicherWorker.WorkerSupportsCancellation = True
 
-                AddHandler w.DoWork, Sub(sender As Object, e As System.ComponentModel.DoWorkEventArgs)
-                                         ' The worker passes itself as argument (see
-                                         ' RunWorkerAsync below), so this lambda can check for
-                                         ' cancellation.
-                                         Dim worker As System.ComponentModel.BackgroundWorker = e.Argument
+                AddHandler speicherWorker.DoWork, Sub(sender As Object, e As System.ComponentModel.DoWorkEventArgs)
+                                                      ' The worker passes itself as argument (see
+                                                      ' RunWorkerAsync below), so this lambda can check for
+                                                      ' cancellation.
+                                                      Dim worker As System.ComponentModel.BackgroundWorker = e.Argument
 
-                                         kochbuchSerialisieren()
+                                                      kochbuchSerialisieren()
 
-                                         ' Cancellation is only checked between the two steps. A
-                                         ' cancelled save writes nothing to the files.
-                                         If worker.CancellationPending Then
-                                             e.Cancel = True
-                                             Return
-                                         End If
+                                                      ' Cancellation is only checked between the two steps. A
+                                                      ' cancelled save writes nothing to the files.
+                                                      If worker.CancellationPending Then
+                                                          e.Cancel = True
+                                                          Return
+                                                      End If
 
-                                         menüSerialisieren()
+                                                      menüSerialisieren()
 
-                                         If worker.CancellationPending Then
-                                             e.Cancel = True
-                                         End If
-                                     End Sub
-                AddHandler w.RunWorkerCompleted, Sub(sender As Object, e As System.ComponentModel.RunWorkerCompletedEventArgs)
-                                                     Try
-                                                         If e.Cancelled Then
-                                                             Return
-                                                         ElseIf Not e.Error Is Nothing Then
-                                                             If Not callback Is Nothing Then
-                                                                 ' The cast relies on both serialisation methods
-                                                                 ' wrapping every error in a SaveKochbuchException.
-                                                                 callback(DirectCast(e.Error, SaveKochbuchException))
-                                                             End If
-                                                             Return
-                                                         End If
+                                                      If worker.CancellationPending Then
+                                                          e.Cancel = True
+                                                      End If
+                                                  End Sub
+                AddHandler speicherWorker.RunWorkerCompleted, Sub(sender As Object, e As System.ComponentModel.RunWorkerCompletedEventArgs)
+                                                                  Try
+                                                                      If e.Cancelled Then
+                                                                          Return
+                                                                      ElseIf Not e.Error Is Nothing Then
+                                                                          If Not callback Is Nothing Then
+                                                                              ' The cast relies on both serialisation methods
+                                                                              ' wrapping every error in a SaveKochbuchException.
+                                                                              callback(DirectCast(e.Error, SaveKochbuchException))
+                                                                          End If
+                                                                          Return
+                                                                      End If
 
-                                                         ' The buffers are copied into the file streams in
-                                                         ' the completion handler, not in DoWork.
-                                                         Dim speicherFehler As SaveKochbuchException = streamsSchreiben()
+                                                                      ' The buffers are copied into the file streams in
+                                                                      ' the completion handler, not in DoWork.
+                                                                      Dim speicherFehler As SaveKochbuchException = streamsSchreiben()
 
-                                                         If Not callback Is Nothing Then
-                                                             callback(speicherFehler)
-                                                         End If
-                                                     Finally
-                                                         SpeicherStream.Close()
-                                                         menüStream.Close()
-                                                         ' Clearing the shared worker allows the next
-                                                         ' Speichern call to start.
-                                                         w = Nothing
-                                                     End Try
-                                                 End Sub
+                                                                      If Not callback Is Nothing Then
+                                                                          callback(speicherFehler)
+                                                                      End If
+                                                                  Finally
+                                                                      SpeicherStream.Close()
+                                                                      menüStream.Close()
+                                                                      ' Clearing the shared worker allows the next
+                                                                      ' Speichern call to start.
+                                                                      speicherWorker = Nothing
+                                                                  End Try
+                                                              End Sub
 
-                w.RunWorkerAsync(w)
+                speicherWorker.RunWorkerAsync(speicherWorker)
             Else
                 ' In the synchronous path, a serialisation error propagates to the caller after
                 ' the buffers are closed, and the callback is not called.
@@ -158,15 +158,15 @@ Public Class SpeicherKochbuch
                 Finally
                     SpeicherStream.Close()
                     menüStream.Close()
-                    w = Nothing
+                    speicherWorker = Nothing
                 End Try
             End If
         End If
     End Sub
 
     Public Sub CancelSpeicherAsync()
-        If Not w Is Nothing Then
-            w.CancelAsync()
+        If Not speicherWorker Is Nothing Then
+            speicherWorker.CancelAsync()
         End If
     End Sub
 

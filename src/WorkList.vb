@@ -66,9 +66,9 @@ Class WorkList
             work.Add(serverjob)
         End If
 
-        ' A CheckNetworkJob added while the server is not Normal is left for the next timer tick
+        ' A CheckNetworkJob added while the server is not Online is left for the next timer tick
         ' instead of starting at once.
-        If server.pub.ServerState = BildServerState.Normal OrElse Not TypeOf serverjob Is CheckNetworkJob Then
+        If server.pub.ServerState = NetworkState.Online OrElse Not TypeOf serverjob Is CheckNetworkJob Then
             StartWork(Nothing, Nothing)
         End If
     End Sub
@@ -79,10 +79,10 @@ Class WorkList
             Return
         End If
 
-        If server.pub.ServerState = BildServerState.Normal AndAlso Not server.pub.PushDisabled Then
+        If server.pub.ServerState = NetworkState.Online AndAlso Not server.pub.PushDisabled Then
             timer.Interval = 500
         Else
-            ' Ten minutes (600000 ms) between attempts while the server is not Normal or push is
+            ' Ten minutes (600000 ms) between attempts while the server is not Online or push is
             ' disabled.
             timer.Interval = 10 * 60 * 1000
         End If
