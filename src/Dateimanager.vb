@@ -291,8 +291,7 @@ Public Class OeffneKochbuch
                 Dim strings() As String = xml.GetAttribute("Kategorien").Split("|"c)
 
                 For Each value In strings
-                    Dim Kategorie_ As Integer = CInt(value)
-                    neu.Kategorien.Add(Kategorie_)
+                    neu.Kategorien.Add(CInt(value))
                 Next
             End If
         End If

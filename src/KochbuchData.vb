@@ -182,10 +182,10 @@ Public Class KochbuchData
     Friend Sub MoveCategory(categoryKey As Integer, newPosition As Integer)
         Dim index As Integer = Kategorien.IndexOfKey(categoryKey)
         If index = -1 Then Return
-        Dim tmpKatego As Kategorie = Kategorien(index)
+        Dim kategorie As Kategorie = Kategorien(index)
         Kategorien.RemoveAt(index)
         ' newPosition is an index into the list after the removal.
-        Kategorien.Insert(newPosition, tmpKatego)
+        Kategorien.Insert(newPosition, kategorie)
         kategorieChanged(categoryKey)
     End Sub
     Friend Sub ReplaceCategory(categoryKey As Integer, durchKategorie As Kategorie)
@@ -385,11 +385,8 @@ Public Class KochbuchData
             ' Sync counts as configured only while a non-empty token is present.
             Return Not String.IsNullOrEmpty(Token)
         End Function
-        Friend Function Clone1() As Object
-            Return Clone()
-        End Function
         Private Function ICloneable_Clone() As Object Implements ICloneable.Clone
-            Return Clone1()
+            Return Clone()
         End Function
         Friend Function Clone() As SyncData
             Dim sd As New SyncData()

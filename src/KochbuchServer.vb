@@ -5,7 +5,6 @@ Imports System.Drawing
 Imports ICSharpCode.SharpZipLib
 Imports ICSharpCode.SharpZipLib.Zip
 Imports System.Drawing.Imaging
-Imports EXIFextractor
 
 ''' <summary>
 ''' Central entry point for synchronisation. Every server call is queued as a job on workList, and

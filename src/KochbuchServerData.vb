@@ -273,7 +273,7 @@ End Class
 
 Public Class RezeptUid
     Inherits Rezept
-    Public Kategorien As New RezeptUidKategorien
+    Public Shadows Kategorien As New RezeptUidKategorien
 End Class
 
 ''' <summary>

@@ -10,9 +10,7 @@ Public Class MoveCategories
     ''' </summary>
     Public Sub New(categories As IEnumerable(Of Tuple(Of Integer, Integer)))
         For Each cat In categories
-            Dim item1 = cat.Item1
-            Dim item2 = cat.Item2
-            AddCommand(New MoveCategory(item1, item2))
+            AddCommand(New MoveCategory(cat.Item1, cat.Item2))
         Next
     End Sub
 

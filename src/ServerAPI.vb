@@ -164,7 +164,7 @@ Public Class ServerAPI
         ' least GetNumberOfPixels(imageSize).
         If CStr(result("hash")) = hash Then
             Dim size = CLng(result("size"))
-            If size >= ThumbnailImageCreator.GetNumberOfPixels(imageSize) Or size >= ThumbnailImageCreator.GetNumberOfPixels(imageSize) Then
+            If size >= ThumbnailImageCreator.GetNumberOfPixels(imageSize) Then
                 Trace.TraceInformation("The picture already exists on the server with the same hash")
                 Return True
             End If

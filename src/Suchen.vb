@@ -130,7 +130,7 @@ Public Class Suchen
 			If suchenInfo.KategorieKeys.Count > 0 Then
 				Dim nextRezept = False
 				For Each katKey As Integer In suchenInfo.KategorieKeys
-					If Not rez.Kategorien.Contains(CInt(katKey)) Then
+					If Not rez.Kategorien.Contains(katKey) Then
 						nextRezept = True
 						Exit For
 					End If

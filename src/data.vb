@@ -1,4 +1,4 @@
-Imports TranslationLib
+Imports ValdaVio.TranslationLib
 
 Public Enum LineTyp
     normal
