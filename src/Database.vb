@@ -728,7 +728,7 @@ Public Class Database
         Using reader As SqliteDataReader = cmd.ExecuteReader
             Dim kategorien As New List(Of Long)
             While reader.Read()
-                kategorien.Add(CLng(reader.GetInt32(0)))
+                kategorien.Add(reader.GetInt32(0))
             End While
             Return kategorien
         End Using

@@ -73,69 +73,69 @@ Public Class OeffneKochbuch
     Private Sub RezepteÖffnen(ByVal Stream As Stream, kochbuch As KochbuchData)
 
         Dim Version As Integer
-        Dim XMLTextReader1 = New XmlTextReader(Stream)
+        Dim reader = New XmlTextReader(Stream)
         ' With whitespace skipped, the Zutaten and Zubereitung elements sit next to each other
         ' for ReadElementString.
-        XMLTextReader1.WhitespaceHandling = WhitespaceHandling.None
+        reader.WhitespaceHandling = WhitespaceHandling.None
         ' No external DTDs or entities are resolved.
-        XMLTextReader1.XmlResolver = Nothing
+        reader.XmlResolver = Nothing
         Dim categoriesByName As New Dictionary(Of String, Integer)
 
         Do
-            If Not XMLTextReader1.Read Then
+            If Not reader.Read Then
                 Throw New Exception("Reading recipe file failed: reached end of file unexpectedly")
             End If
 
-            If XMLTextReader1.NodeType = XmlNodeType.Element Then
-                Dim name As String = XMLTextReader1.Name
+            If reader.NodeType = XmlNodeType.Element Then
+                Dim name As String = reader.Name
                 Select Case name
                     Case "Version"
-                        If Not XMLTextReader1.Read Then
+                        If Not reader.Read Then
                             Throw New Exception("Reading recipe file failed: reached end of file unexpectedly")
                         End If
                         ' Implicit conversion. A non-numeric version throws.
-                        Version = XMLTextReader1.Value
+                        Version = reader.Value
                     Case "Kategorien", "Kochbuch"
-                        kochbuch.letzterKey = XMLTextReader1.GetAttribute("LetzerRezeptKey")
+                        kochbuch.letzterKey = reader.GetAttribute("LetzerRezeptKey")
                         ' Sync settings exist only from version 5 on.
                         If Version >= 5 Then
-                            kochbuch.Sync.Version = XMLTextReader1.GetAttribute("SyncVersion")
-                            kochbuch.Sync.Token = XMLTextReader1.GetAttribute("Token")
+                            kochbuch.Sync.Version = reader.GetAttribute("SyncVersion")
+                            kochbuch.Sync.Token = reader.GetAttribute("Token")
 
-                            Dim bool As String = XMLTextReader1.GetAttribute("OnlyThumbs")
+                            Dim bool As String = reader.GetAttribute("OnlyThumbs")
                             ' An empty or missing attribute keeps the default value.
                             If Not String.IsNullOrEmpty(bool) Then kochbuch.Sync.OnlyThumbs = CBool(bool)
 
-                            bool = XMLTextReader1.GetAttribute("MaximumImagePixels")
+                            bool = reader.GetAttribute("MaximumImagePixels")
                             If Not String.IsNullOrEmpty(bool) Then kochbuch.Sync.MaximumImagePixels = CLng(bool)
 
-                            Dim email As String = XMLTextReader1.GetAttribute("Email")
+                            Dim email As String = reader.GetAttribute("Email")
                             kochbuch.Sync.Email = email
                         End If
 
                         Do
-                            If Not XMLTextReader1.Read Then
+                            If Not reader.Read Then
                                 Throw New Exception("Reading recipe file failed: reached end of file unexpectedly")
                             End If
 
-                            If XMLTextReader1.NodeType = XmlNodeType.Element And XMLTextReader1.Name = "Kategorie" Then
+                            If reader.NodeType = XmlNodeType.Element And reader.Name = "Kategorie" Then
 
                                 Dim kategorie As New Kategorie()
-                                kategorie.Name = XMLTextReader1.GetAttribute("Name")
+                                kategorie.Name = reader.GetAttribute("Name")
 
-                                kategorie.Beschreibung = XMLTextReader1.GetAttribute("Beschreibung")
+                                kategorie.Beschreibung = reader.GetAttribute("Beschreibung")
 
                                 ' Files before version 4 have no category keys. Key 0 sends
                                 ' the category to AddNewCategory below.
                                 If Version >= 4 Then
-                                    kategorie.Key = CInt(XMLTextReader1.GetAttribute("Key"))
+                                    kategorie.Key = CInt(reader.GetAttribute("Key"))
                                 Else
                                     kategorie.Key = 0
                                 End If
 
                                 If Version >= 5 Then
-                                    kategorie.Uid = CLng(XMLTextReader1.GetAttribute("Uid"))
-                                    Dim bool As String = XMLTextReader1.GetAttribute("Modified")
+                                    kategorie.Uid = CLng(reader.GetAttribute("Uid"))
+                                    Dim bool As String = reader.GetAttribute("Modified")
                                     If Not String.IsNullOrEmpty(bool) Then kategorie.Modified = CBool(bool)
                                 End If
 
@@ -156,14 +156,14 @@ Public Class OeffneKochbuch
 
                                 'Rezepte holen
                                 ' A self-closing category has no recipes and no end tag.
-                                If Not XMLTextReader1.IsEmptyElement Then
+                                If Not reader.IsEmptyElement Then
                                     Do
-                                        If Not XMLTextReader1.Read Then
+                                        If Not reader.Read Then
                                             Throw New Exception("Reading recipe file failed: reached end of file unexpectedly")
                                         End If
 
-                                        If XMLTextReader1.NodeType = XmlNodeType.Element And XMLTextReader1.Name = "Rezept" Then
-                                            Dim neu As Rezept = RezeptÖffnen(Version, XMLTextReader1, kategorie.Key)
+                                        If reader.NodeType = XmlNodeType.Element And reader.Name = "Rezept" Then
+                                            Dim neu As Rezept = RezeptÖffnen(Version, reader, kategorie.Key)
                                             ' Recipes without a key get one from
                                             ' AddNewRecipeKeepUid.
                                             If neu.Key > 0 Then
@@ -173,19 +173,19 @@ Public Class OeffneKochbuch
                                             End If
                                         End If
 
-                                    Loop Until XMLTextReader1.NodeType = XmlNodeType.EndElement And XMLTextReader1.Name = "Kategorie"
+                                    Loop Until reader.NodeType = XmlNodeType.EndElement And reader.Name = "Kategorie"
                                 End If
                             End If
-                        Loop Until XMLTextReader1.NodeType = XmlNodeType.EndElement And XMLTextReader1.Name = "Kategorien"
+                        Loop Until reader.NodeType = XmlNodeType.EndElement And reader.Name = "Kategorien"
                     ' Recipes stored outside any category element.
                     Case "Rezepte"
                         Do
-                            If Not XMLTextReader1.Read Then
+                            If Not reader.Read Then
                                 Throw New Exception("Reading recipe file failed: reached end of file unexpectedly")
                             End If
 
-                            If XMLTextReader1.NodeType = XmlNodeType.Element And XMLTextReader1.Name = "Rezept" Then
-                                Dim neu As Rezept = RezeptÖffnen(Version, XMLTextReader1)
+                            If reader.NodeType = XmlNodeType.Element And reader.Name = "Rezept" Then
+                                Dim neu As Rezept = RezeptÖffnen(Version, reader)
                                 If neu.Key > 0 Then
                                     kochbuch.AddRecipe(neu)
                                 Else
@@ -193,35 +193,35 @@ Public Class OeffneKochbuch
                                 End If
                             End If
 
-                        Loop Until XMLTextReader1.NodeType = XmlNodeType.EndElement And XMLTextReader1.Name = "Rezepte"
+                        Loop Until reader.NodeType = XmlNodeType.EndElement And reader.Name = "Rezepte"
                     ' Uids of deleted recipes, kept for sync.
                     Case "GelöschteRezepte"
                         Do
-                            If Not XMLTextReader1.Read Then
+                            If Not reader.Read Then
                                 Throw New Exception("Reading recipe file failed: reached end of file unexpectedly")
                             End If
 
-                            If XMLTextReader1.NodeType = XmlNodeType.Element And XMLTextReader1.Name = "Rezept" Then
-                                kochbuch.Sync.GelöschteRezepte.Add(CLng(XMLTextReader1.GetAttribute("Uid")))
+                            If reader.NodeType = XmlNodeType.Element And reader.Name = "Rezept" Then
+                                kochbuch.Sync.GelöschteRezepte.Add(CLng(reader.GetAttribute("Uid")))
                             End If
 
-                        Loop Until XMLTextReader1.NodeType = XmlNodeType.EndElement And XMLTextReader1.Name = "GelöschteRezepte"
+                        Loop Until reader.NodeType = XmlNodeType.EndElement And reader.Name = "GelöschteRezepte"
                     ' Uids of deleted categories, kept for sync.
                     Case "GelöschteKategorien"
                         Do
-                            If Not XMLTextReader1.Read Then
+                            If Not reader.Read Then
                                 Throw New Exception("Reading recipe file failed: reached end of file unexpectedly")
                             End If
 
-                            If XMLTextReader1.NodeType = XmlNodeType.Element And XMLTextReader1.Name = "Kategorie" Then
-                                kochbuch.Sync.GelöschteKategorien.Add(CLng(XMLTextReader1.GetAttribute("Uid")))
+                            If reader.NodeType = XmlNodeType.Element And reader.Name = "Kategorie" Then
+                                kochbuch.Sync.GelöschteKategorien.Add(CLng(reader.GetAttribute("Uid")))
                             End If
 
-                        Loop Until XMLTextReader1.NodeType = XmlNodeType.EndElement And XMLTextReader1.Name = "GelöschteKategorien"
+                        Loop Until reader.NodeType = XmlNodeType.EndElement And reader.Name = "GelöschteKategorien"
                 End Select
             End If
 
-        Loop Until XMLTextReader1.NodeType = XmlNodeType.EndElement And XMLTextReader1.Name = "Speicherungen"
+        Loop Until reader.NodeType = XmlNodeType.EndElement And reader.Name = "Speicherungen"
     End Sub
 
     ''' <summary>

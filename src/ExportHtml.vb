@@ -156,15 +156,15 @@ Public Class ExportHtml
 		If Zip IsNot Nothing Then
 			' Generated files get the current time, and copied files keep the source file's
 			' write time.
-			Dim fi As DateTime = Date.Now
+			Dim datum As DateTime = Date.Now
 			If FileFrom IsNot Nothing Then
-				fi = New System.IO.FileInfo(FileFrom).LastWriteTime
+				datum = New System.IO.FileInfo(FileFrom).LastWriteTime
 			End If
 			If Not String.IsNullOrEmpty(FolderTo) Then
 				' Zip entry names always use "/" as separator, also inside FolderTo.
 				FolderTo = FolderTo.Replace("\"c, "/"c) & "/"
 			End If
-			ZipDatei(FolderTo & FileTo, Stream, fi, Zip)
+			ZipDatei(FolderTo & FileTo, Stream, datum, Zip)
 		Else
 			If Overwrite OrElse Not System.IO.File.Exists(System.IO.Path.Combine(FolderTo, FileTo)) Then
 				Using fo As New System.IO.FileStream(System.IO.Path.Combine(FolderTo, FileTo), System.IO.FileMode.Create, System.IO.FileAccess.Write)

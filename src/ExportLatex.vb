@@ -32,12 +32,11 @@ Public Class ExportLatex
         For Each r As Rezept In rezepteExport
             Me.ExportLatexRezept(r, rezepte)
         Next
-        Using writer As New System.IO.StreamWriter(CType(New System.IO.FileStream(Datei, System.IO.FileMode.Create, System.IO.FileAccess.Write), System.IO.Stream))
+        Using writer As New System.IO.StreamWriter(New System.IO.FileStream(Datei, System.IO.FileMode.Create, System.IO.FileAccess.Write))
             ' The resource is used as a format string with the title as argument 0 and the
             ' body as argument 1, so any literal brace in it must be doubled for
             ' String.Format.
-            Dim s As String = String.Format(My.Resources.Latex, "Kochbuch", rezepte)
-            writer.Write(s)
+            writer.Write(String.Format(My.Resources.Latex, "Kochbuch", rezepte))
         End Using
         ' This is set only after the file has been written, so a failed write leaves
         ' ExportDatei unchanged.
@@ -66,7 +65,7 @@ Public Class ExportLatex
                         ' the caller does not matter for seekable streams.
                         If Stream.CanSeek Then Stream.Seek(0, System.IO.SeekOrigin.Begin)
                         Dim block(Stream.Length - 1) As Byte
-                        Dim l As Integer = Stream.Read(block, 0, Stream.Length)
+                        Stream.Read(block, 0, Stream.Length)
                         ziel.Write(block, 0, Stream.Length)
                     End Using
                 End Using
@@ -181,7 +180,7 @@ Public Class ExportLatex
     Private Sub ZipDatei(ByVal Name As String, ByVal Datei As Stream, ByVal Datum As DateTime, ByVal zip As ICSharpCode.SharpZipLib.Zip.ZipOutputStream)
         If Datei.CanSeek Then Datei.Seek(0, System.IO.SeekOrigin.Begin)
         Dim block(Datei.Length - 1) As Byte
-        Dim l As Integer = Datei.Read(block, 0, Datei.Length)
+        Datei.Read(block, 0, Datei.Length)
 
         Dim entry As New ICSharpCode.SharpZipLib.Zip.ZipEntry(Name)
         entry.IsUnicodeText = True

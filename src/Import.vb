@@ -275,7 +275,7 @@ Public Class Import
         End If
 
         ' Bilder
-        Dim ii = 0
+        Dim kopierteBilder = 0
         Dim ImPfad = String.Empty
         Dim ImThumbPfad = String.Empty
         ' The folder of the first import picture is used for all picture lookups, and its "thumb"
@@ -323,13 +323,13 @@ Public Class Import
             Dim name = IO.Path.GetFileName(Bild)
             ' Import pictures whose file name the overwritten recipe already has are skipped.
             ' Files inside a "thumb" folder go through AddThumbPictureToFolder. Missing files keep
-            ' only their name. ii counts successful copies only.
+            ' only their name. kopierteBilder counts successful copies only.
             If rezeptÜberschreiben Is Nothing OrElse rezeptÜberschreiben.Bilder.IndexOf(name) = -1 Then
                 ' Datei Existiert prüfen und ist nicht aus dem Thumb-Order Copy.
                 If IO.File.Exists(Bild) AndAlso IO.Path.GetFileName(IO.Path.GetDirectoryName(Bild)) <> "thumb" Then
                     Try
                         kochbuch.AddPicture(Bild, p, -1)
-                        ii += 1
+                        kopierteBilder += 1
                     Catch
                     End Try
                 ElseIf IO.File.Exists(Bild) Then
@@ -337,7 +337,7 @@ Public Class Import
                         Dim res = kochbuch.AddThumbPictureToFolder(Bild)
                         If res IsNot Nothing Then
                             p.Add(res)
-                            ii += 1
+                            kopierteBilder += 1
                         End If
                     Catch
                     End Try
@@ -360,6 +360,6 @@ Public Class Import
         Else
             newKey = kochbuch.Data.AddNewRecipe(newRez).Key
         End If
-        Return ii
+        Return kopierteBilder
     End Function
 End Class

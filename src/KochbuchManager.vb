@@ -738,12 +738,12 @@ Public Class KochbuchManager
 
     Public Function GetPicturePath(name As String, useBigPicture As Boolean) As String
         Dim isBigPicture As Boolean = useBigPicture
-        Dim url = KochbuchData.GetPicturePath(name, isBigPicture, kochbuchBilderPfad, kochbuchBilderThumbPfad)
+        Dim picturePath = KochbuchData.GetPicturePath(name, isBigPicture, kochbuchBilderPfad, kochbuchBilderThumbPfad)
 
         ' A download is requested when no path was found, or when a large picture was asked for
         ' but isBigPicture is False after the lookup. The returned path may still be Nothing or
         ' the small picture.
-        If url Is Nothing OrElse useBigPicture And Not isBigPicture Then
+        If picturePath Is Nothing OrElse useBigPicture And Not isBigPicture Then
             If useBigPicture Then
                 Server.DownloadPicture(name, Nothing)
             Else
@@ -751,7 +751,7 @@ Public Class KochbuchManager
                 Server.DownloadPicture(name, New Size(256, 256))
             End If
         End If
-        Return url
+        Return picturePath
     End Function
 
     Private Sub checkPictures_CheckPicturesFinished(result As CheckPicturesLoader.CheckPicturesResult) Handles checkPictures.CheckPicturesFinished
