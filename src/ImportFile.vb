@@ -2,8 +2,8 @@ Imports System.IO
 Imports ICSharpCode.SharpZipLib.Zip
 
 ''' <summary>
-''' Reads every file into one shared KochbuchData and hands it to Import.Importieren once. Selection and
-''' conflict handling therefore cover all files together.
+''' Reads every file into one shared KochbuchData and hands it to Import.Importieren once.
+''' Selection and conflict handling therefore cover all files together.
 ''' </summary>
 Public Class ImportFile
     Private ReadOnly kochbuch As KochbuchManager

@@ -58,7 +58,8 @@ Public Class ImportReze
             For Each punkt In kopie.Menüpunkte
                 For Each menüRezept In punkt.Rezepte
                     Dim neuerKey As Integer
-                    ' An entry whose recipe is not in this file is marked deleted, as Menüs.DataChanged marks one.
+                    ' An entry whose recipe is not in this file is marked deleted, as
+                    ' Menüs.DataChanged marks one.
                     If rezepteKeys.TryGetValue(menüRezept.Key, neuerKey) Then menüRezept.Key = neuerKey Else menüRezept.SetzeRezept(Nothing)
                 Next
             Next
